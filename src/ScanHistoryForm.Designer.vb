@@ -1,0 +1,4 @@
+Partial Friend NotInheritable Class ScanHistoryForm
+    Inherits Form
+
+End Class
