@@ -190,7 +190,7 @@ Public NotInheritable Class DocumentScanner
                 Loop While read > 0
                 sha.TransformFinalBlock(Array.Empty(Of Byte)(), 0, 0)
                 ' Uppercase hex, 64 characters for SHA-256.
-                Return If(sha.Hash Is Nothing, String.Empty, Convert.ToHexString(sha.Hash))
+                Return If(sha.Hash Is Nothing, String.Empty, BitConverter.ToString(sha.Hash).Replace("-", String.Empty))
             End Using
         End Using
     End Function

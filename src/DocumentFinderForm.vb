@@ -336,8 +336,8 @@ Partial Public NotInheritable Class DocumentFinderForm
     Private Function ValidateKeepOnePerGroup(selected As List(Of DocumentRecord)) As Boolean
         Dim selectedPaths = New HashSet(Of String)(selected.Select(Function(item) item.FilePath), StringComparer.OrdinalIgnoreCase)
         For Each group In _currentGroups
-            Dim existingCount = group.Count(Function(item) File.Exists(item.FilePath))
-            Dim selectedCount = group.Count(Function(item) selectedPaths.Contains(item.FilePath) AndAlso File.Exists(item.FilePath))
+            Dim existingCount = Enumerable.Count(group, Function(item) File.Exists(item.FilePath))
+            Dim selectedCount = Enumerable.Count(group, Function(item) selectedPaths.Contains(item.FilePath) AndAlso File.Exists(item.FilePath))
             ' A group with no files left on disk never blocks the action.
             If existingCount > 0 AndAlso selectedCount = existingCount Then Return False
         Next

@@ -703,8 +703,8 @@ Public NotInheritable Class ImageFinderForm
         Dim selectedPaths As New HashSet(Of String)(selected.Select(Function(x) x.FilePath), StringComparer.OrdinalIgnoreCase)
 
         For Each group In _currentGroups
-            Dim existingCount As Integer = group.Count(Function(x) File.Exists(x.FilePath))
-            Dim remainingCount As Integer = group.Count(Function(x) selectedPaths.Contains(x.FilePath) AndAlso File.Exists(x.FilePath))
+            Dim existingCount As Integer = Enumerable.Count(group, Function(x) File.Exists(x.FilePath))
+            Dim remainingCount As Integer = Enumerable.Count(group, Function(x) selectedPaths.Contains(x.FilePath) AndAlso File.Exists(x.FilePath))
 
             If existingCount > 0 AndAlso existingCount = remainingCount Then
                 Return False
@@ -1378,7 +1378,7 @@ Public NotInheritable Class ImageFinderForm
 
 
     Private Async Sub CheckForUpdatesClicked(sender As Object, e As EventArgs)
-        If String.IsNullOrWhiteSpace(_settings.UpdateManifestUrl) OrElse _settings.UpdateManifestUrl.Contains("example.com", StringComparison.OrdinalIgnoreCase) Then
+        If String.IsNullOrWhiteSpace(_settings.UpdateManifestUrl) OrElse _settings.UpdateManifestUrl.IndexOf("example.com", StringComparison.OrdinalIgnoreCase) >= 0 Then
             MessageBox.Show(Me, "Set your real update manifest URL in %LocalAppData%\ImageTwin\settings.json before publishing updates.", "ImageTwin Updates", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Return
         End If

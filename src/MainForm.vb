@@ -92,12 +92,11 @@ End Class
 
 Friend Module Program
     ''' <summary>
-    ''' Windows Forms needs a single-threaded apartment. The DPI, visual-style and
+    ''' Windows Forms needs a single-threaded apartment. The visual-style and
     ''' text-rendering settings must be applied before the first window is created.
     ''' </summary>
     <STAThread>
     Public Sub Main()
-        Application.SetHighDpiMode(HighDpiMode.SystemAware)
         Application.EnableVisualStyles()
         Application.SetCompatibleTextRenderingDefault(False)
         Dim startupPath As String = Nothing

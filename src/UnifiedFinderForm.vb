@@ -40,6 +40,11 @@ Partial Public NotInheritable Class UnifiedFinderForm
     Private _pauseController As New PauseController()
     Private _isScanning As Boolean
     Private _isPaused As Boolean
+    ''' <summary>
+    ''' Set while a check-box change is applied. Mono raises CellValueChanged even when a cell is
+    ''' given the value it already has, so the writes below must not re-enter the handler.
+    ''' </summary>
+    Private _applyingChecks As Boolean
     Private _imageCache As ImageCacheService
     ''' <summary>
     ''' This number is part of every group key, for example "IMG-3-7", so groups from different
@@ -833,11 +838,12 @@ Partial Public NotInheritable Class UnifiedFinderForm
     End Sub
 
     Private Sub GridCellValueChanged(sender As Object, e As DataGridViewCellEventArgs)
-        If e.RowIndex < 0 OrElse e.ColumnIndex < 0 Then Return
+        If e.RowIndex < 0 OrElse e.ColumnIndex < 0 OrElse _applyingChecks Then Return
         Dim row = _grid.Rows(e.RowIndex)
         Dim item = TryCast(row.Tag, DuplicateRow)
         If item Is Nothing Then Return
 
+        _applyingChecks = True
         If _grid.Columns(e.ColumnIndex).Name = "Keep" Then
             ' Only checking Keep has an effect: that row becomes the single keeper of its group.
             ' Unchecking Keep leaves the other rows as they are.
@@ -853,6 +859,7 @@ Partial Public NotInheritable Class UnifiedFinderForm
             ' is undone.
             EnsureGroupSafety(item.GroupKey)
         End If
+        _applyingChecks = False
         ' The handlers above partly write to cells only. Syncing copies every Remove and Keep
         ' value back into the row objects that export and removal read.
         SyncRowsFromGrid()

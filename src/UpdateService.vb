@@ -38,7 +38,7 @@ Friend NotInheritable Class UpdateService
         Using client As New HttpClient()
             client.Timeout = TimeSpan.FromMinutes(10)
             Dim bytes = Await client.GetByteArrayAsync(installerUrl)
-            Await IO.File.WriteAllBytesAsync(installerPath, bytes)
+            IO.File.WriteAllBytes(installerPath, bytes)
         End Using
 
         Return installerPath

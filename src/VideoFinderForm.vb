@@ -194,8 +194,8 @@ Public NotInheritable Class VideoFinderForm
     Private Function ValidateKeepOnePerGroup(selected As List(Of VideoRecord)) As Boolean
         Dim selectedPaths As New HashSet(Of String)(selected.Select(Function(item) item.FilePath), StringComparer.OrdinalIgnoreCase)
         For Each group In _currentGroups
-            Dim existing = group.Count(Function(item) File.Exists(item.FilePath))
-            Dim remaining = group.Count(Function(item) selectedPaths.Contains(item.FilePath) AndAlso File.Exists(item.FilePath))
+            Dim existing = Enumerable.Count(group, Function(item) File.Exists(item.FilePath))
+            Dim remaining = Enumerable.Count(group, Function(item) selectedPaths.Contains(item.FilePath) AndAlso File.Exists(item.FilePath))
             If existing > 0 AndAlso existing = remaining Then Return False
         Next
         Return True

@@ -202,7 +202,7 @@ Public NotInheritable Class VideoScanner
                 If sha.Hash Is Nothing Then
                     Return String.Empty
                 End If
-                Return Convert.ToHexString(sha.Hash)
+                Return BitConverter.ToString(sha.Hash).Replace("-", String.Empty)
             End Using
         End Using
     End Function

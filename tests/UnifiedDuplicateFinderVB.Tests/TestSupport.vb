@@ -1,0 +1,98 @@
+Imports System.Drawing.Imaging
+Imports System.Reflection
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Points LocalApplicationData at a temporary folder before any service reads it, and gives each
+''' test an empty ImageTwin folder there and a folder of its own for the files it makes.
+''' </summary>
+Public MustInherit Class TestBase
+    Implements IDisposable
+
+    Private Shared ReadOnly DataHome As String = Path.Combine(Path.GetTempPath(), "imagetwin-tests-" & Guid.NewGuid().ToString("N"))
+    Protected ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "imagetwin-files-" & Guid.NewGuid().ToString("N"))
+
+    Protected Sub New()
+        Environment.SetEnvironmentVariable("XDG_DATA_HOME", DataHome)
+        Dim appData = Path.Combine(DataHome, "ImageTwin")
+        If Directory.Exists(appData) Then Directory.Delete(appData, True)
+        Directory.CreateDirectory(Root)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each openForm In Application.OpenForms.Cast(Of Form)().ToList()
+            openForm.Dispose()
+        Next
+        Try
+            Directory.Delete(Root, True)
+        Catch
+        End Try
+    End Sub
+
+    Protected Function WriteFile(relativePath As String, content As String) As String
+        Dim fullPath = Path.Combine(Root, relativePath)
+        Directory.CreateDirectory(Path.GetDirectoryName(fullPath))
+        File.WriteAllText(fullPath, content)
+        Return fullPath
+    End Function
+
+    ''' <summary>
+    ''' Draws a picture that depends on the seed, as smooth waves that keep
+    ''' their shape when the picture is resized, and saves it in the given format.
+    ''' </summary>
+    Protected Function WriteImage(relativePath As String, width As Integer, height As Integer, seed As Integer, format As ImageFormat) As String
+        Dim fullPath = Path.Combine(Root, relativePath)
+        Directory.CreateDirectory(Path.GetDirectoryName(fullPath))
+        Using picture As New Bitmap(width, height, PixelFormat.Format24bppRgb)
+            For y = 0 To height - 1
+                For x = 0 To width - 1
+                    Dim wave = Math.Sin((x / width * (seed + 1) + y / height * (seed Mod 3 + 1)) * Math.PI)
+                    Dim level = CInt(127 + 127 * wave)
+                    picture.SetPixel(x, y, Color.FromArgb(level, level, (level + seed * 50) Mod 256))
+                Next
+            Next
+            picture.Save(fullPath, format)
+        End Using
+        Return fullPath
+    End Function
+
+    Protected Shared Function GetField(Of T)(target As Object, name As String) As T
+        Return DirectCast(target.GetType().GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(target), T)
+    End Function
+
+    Protected Shared Function CallPrivate(target As Object, name As String, ParamArray args As Object()) As Object
+        Return target.GetType().GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(target, args)
+    End Function
+
+    ''' <summary>
+    ''' Pumps the form's messages until the condition holds, so an Async Sub on the form can finish.
+    ''' </summary>
+    Protected Shared Sub PumpUntil(condition As Func(Of Boolean), Optional seconds As Integer = 60)
+        Dim deadline = DateTime.UtcNow.AddSeconds(seconds)
+        Do Until condition()
+            If DateTime.UtcNow > deadline Then Throw New TimeoutException("The form did not finish in time.")
+            Application.DoEvents()
+            Threading.Thread.Sleep(10)
+        Loop
+    End Sub
+
+    ''' <summary>
+    ''' Runs an action that opens a message box, and closes that box from a timer on the same
+    ''' thread, returning the text that the box showed.
+    ''' </summary>
+    Protected Shared Function DismissMessageBox(action As Action) As String
+        Dim shown As String = Nothing
+        Using closer As New Timer() With {.Interval = 100}
+            AddHandler closer.Tick, Sub()
+                                        For Each box In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Modal).ToList()
+                                            shown = String.Join(" ", box.Controls.Cast(Of Control)().Select(Function(c) c.Text)) & " " & box.Text
+                                            box.Close()
+                                        Next
+                                    End Sub
+            closer.Start()
+            action()
+        End Using
+        Return shown
+    End Function
+End Class
