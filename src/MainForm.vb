@@ -106,6 +106,11 @@ Friend Module Program
         If args.Length > 1 AndAlso IO.Directory.Exists(args(1)) Then
             startupPath = args(1)
         End If
+        ' "--launcher" opens the launcher with its three finders instead of the unified finder.
+        If args.Length > 1 AndAlso args(1) = "--launcher" Then
+            Application.Run(New MainForm())
+            Return
+        End If
         Application.Run(New UnifiedFinderForm(startupPath))
     End Sub
 

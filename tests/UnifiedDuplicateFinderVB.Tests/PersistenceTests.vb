@@ -29,8 +29,7 @@ Public Class PersistenceTests
         WriteImage("b.png", 24, 24, 2, ImageFormat.Png)
         Dim form As New UnifiedFinderForm(Root)
         form.Show()
-        GetField(Of Button)(form, "_btnScan").PerformClick()
-        PumpUntil(Function() Not GetField(Of Boolean)(form, "_isScanning"))
+        Scan(form)
         form.Close()
 
         Using history As New ScanHistoryForm()

@@ -78,21 +78,30 @@ Public MustInherit Class TestBase
     End Sub
 
     ''' <summary>
-    ''' Runs an action that opens a message box, and closes that box from a timer on the same
-    ''' thread, returning the text that the box showed.
+    ''' Clicks the form's Start / Next Batch button and waits until the batch has finished and the
+    ''' button is enabled again.
     ''' </summary>
-    Protected Shared Function DismissMessageBox(action As Action) As String
-        Dim shown As String = Nothing
+    Protected Shared Sub Scan(form As Form)
+        GetField(Of Button)(form, "_btnScan").PerformClick()
+        PumpUntil(Function() GetField(Of Button)(form, "_btnScan").Enabled)
+    End Sub
+
+    ''' <summary>
+    ''' Runs an action that opens modal windows (a message box or a finder), and closes each of them
+    ''' from a timer on the same thread; returns the windows that it closed.
+    ''' </summary>
+    Protected Shared Function CloseModalForms(action As Action) As List(Of Form)
+        Dim closed As New List(Of Form)()
         Using closer As New Timer() With {.Interval = 100}
             AddHandler closer.Tick, Sub()
-                                        For Each box In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Modal).ToList()
-                                            shown = String.Join(" ", box.Controls.Cast(Of Control)().Select(Function(c) c.Text)) & " " & box.Text
-                                            box.Close()
+                                        For Each dialog In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Modal).ToList()
+                                            closed.Add(dialog)
+                                            dialog.Close()
                                         Next
                                     End Sub
             closer.Start()
             action()
         End Using
-        Return shown
+        Return closed
     End Function
 End Class

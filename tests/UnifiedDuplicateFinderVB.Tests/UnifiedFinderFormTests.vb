@@ -18,11 +18,6 @@ Public Class UnifiedFinderFormTests
         Return form
     End Function
 
-    Private Shared Sub Scan(form As UnifiedFinderForm)
-        GetField(Of Button)(form, "_btnScan").PerformClick()
-        PumpUntil(Function() Not GetField(Of Boolean)(form, "_isScanning"))
-    End Sub
-
     Private Shared Function GridRows(form As UnifiedFinderForm) As List(Of DataGridViewRow)
         Return GetField(Of DataGridView)(form, "_grid").Rows.Cast(Of DataGridViewRow)().ToList()
     End Function
@@ -114,9 +109,9 @@ Public Class UnifiedFinderFormTests
 
         selection.Add(tags(0))
         Dim refused As Boolean = True
-        Dim message = DismissMessageBox(Sub() refused = Not CBool(CallPrivate(form, "ConfirmSafeSelection", selection)))
+        Dim boxes = CloseModalForms(Sub() refused = Not CBool(CallPrivate(form, "ConfirmSafeSelection", selection)))
         Assert.True(refused)
-        Assert.NotNull(message)
+        Assert.Equal("Keep-one protection", Assert.Single(boxes).Text)
     End Sub
 
     <Fact>

@@ -1,0 +1,191 @@
+Imports System.Drawing.Imaging
+
+Public Class ImageFinderFormTests
+    Inherits TestBase
+
+    Private Function OpenForm() As ImageFinderForm
+        Dim form As New ImageFinderForm(Root)
+        form.Show()
+        Return form
+    End Function
+
+    Private Shared Function Rows(form As ImageFinderForm) As List(Of DataGridViewRow)
+        Return GetField(Of DataGridView)(form, "_grid").Rows.Cast(Of DataGridViewRow)().ToList()
+    End Function
+
+    Private Shared Function Marked(form As ImageFinderForm, column As String) As String()
+        Return Rows(form).Where(Function(r) Convert.ToBoolean(r.Cells(column).Value)).Select(Function(r) DirectCast(r.Tag, ImageRecord).FileName).ToArray()
+    End Function
+
+    Private Shared Function MenuItem(form As ImageFinderForm, text As String) As ToolStripMenuItem
+        Return GetField(Of MenuStrip)(form, "_menu").Items.Cast(Of ToolStripMenuItem)().
+            SelectMany(Function(menu) menu.DropDownItems.OfType(Of ToolStripMenuItem)()).
+            Single(Function(item) item.Text = text)
+    End Function
+
+    ''' <summary>
+    ''' Two groups of the same pixels: a.bmp with a.png, and b.bmp with b.png.
+    ''' </summary>
+    Private Sub WriteTwoExactGroups()
+        WriteImage("a.png", 30, 20, 1, ImageFormat.Png)
+        WriteImage("a.bmp", 30, 20, 1, ImageFormat.Bmp)
+        WriteImage("b.png", 30, 20, 2, ImageFormat.Png)
+        WriteImage("b.bmp", 30, 20, 2, ImageFormat.Bmp)
+    End Sub
+
+    <Fact>
+    Public Sub LoadsSettingsListsTheInitialFolderAndSavesAChangedOption()
+        SettingsService.SaveSettings(New AppSettings With {.IncludeSubfolders = False, .SimilarMode = True, .SimilarityPercent = 85, .BatchSize = 10000, .KeepRule = "Oldest file", .PreferredFormat = ".png"})
+
+        Dim form = OpenForm()
+
+        Assert.Equal({Root}, GetField(Of ListBox)(form, "_folders").Items.Cast(Of String)().ToArray())
+        Assert.False(GetField(Of CheckBox)(form, "_chkSubfolders").Checked)
+        Assert.True(GetField(Of RadioButton)(form, "_rbSimilar").Checked)
+        Assert.Equal(85D, GetField(Of NumericUpDown)(form, "_numSimilarity").Value)
+        Assert.Equal(10000, GetField(Of ComboBox)(form, "_batchSize").SelectedItem)
+        Assert.Equal("Oldest file", GetField(Of ComboBox)(form, "_keepRule").SelectedItem)
+        Assert.Equal(".png", GetField(Of ComboBox)(form, "_preferredFormat").SelectedItem)
+
+        GetField(Of CheckBox)(form, "_chkSubfolders").Checked = True
+        Dim saved = SettingsService.LoadSettings()
+        Assert.True(saved.IncludeSubfolders)
+        Assert.Equal({Root}, saved.ImageFolders)
+    End Sub
+
+    <Fact>
+    Public Sub ExactScanShowsThumbnailsAndOneKeepPerGroup()
+        WriteTwoExactGroups()
+        Dim form = OpenForm()
+
+        Scan(form)
+
+        Assert.Equal(4, Rows(form).Count)
+        Assert.All(Rows(form), Sub(r) Assert.IsAssignableFrom(Of Image)(r.Cells("Thumbnail").Value))
+        Assert.Equal({"a.bmp", "b.bmp"}, Marked(form, "Keep"))
+        Assert.Empty(Marked(form, "Select"))
+        Assert.StartsWith("2" & Environment.NewLine, GetField(Of Label)(form, "_lblGroups").Text)
+    End Sub
+
+    <Fact>
+    Public Sub SimilarScanMarksKeepByEachAutoKeepRule()
+        For Each picture In {("big.png", 160, ImageFormat.Png, 2022), ("wide.bmp", 140, ImageFormat.Bmp, 2021), ("mid.jpg", 120, ImageFormat.Jpeg, 2024), ("small.bmp", 80, ImageFormat.Bmp, 2019)}
+            Dim written = WriteImage(picture.Item1, picture.Item2, picture.Item2 * 3 \ 4, 3, picture.Item3)
+            File.SetLastWriteTimeUtc(written, New DateTime(picture.Item4, 6, 1))
+        Next
+        Dim form = OpenForm()
+        GetField(Of RadioButton)(form, "_rbSimilar").Checked = True
+        GetField(Of NumericUpDown)(form, "_numSimilarity").Value = 90
+
+        Scan(form)
+
+        Assert.Equal(4, Rows(form).Count)
+        Assert.Equal({"big.png"}, Marked(form, "Keep"))
+        GetField(Of ComboBox)(form, "_preferredFormat").SelectedItem = ".jpg"
+        For Each rule In {("Largest file", "wide.bmp"), ("Oldest file", "small.bmp"), ("Newest file", "mid.jpg"), ("Preferred format", "mid.jpg"), ("Highest resolution", "big.png")}
+            GetField(Of ComboBox)(form, "_keepRule").SelectedItem = rule.Item1
+            Assert.Equal({rule.Item2}, Marked(form, "Keep"))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub NextBatchContinuesWithImagesNotYetExamined()
+        WriteTwoExactGroups()
+        Dim form = OpenForm()
+        Dim batchSize = GetField(Of ComboBox)(form, "_batchSize")
+        batchSize.Items.Add(2)
+        batchSize.SelectedItem = 2
+
+        Scan(form)
+        Assert.Equal({"a.bmp", "a.png"}, Rows(form).Select(Function(r) DirectCast(r.Tag, ImageRecord).FileName).ToArray())
+        Scan(form)
+        Assert.Equal({"b.bmp", "b.png"}, Rows(form).Select(Function(r) DirectCast(r.Tag, ImageRecord).FileName).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub ReviewActionsMarkKeepAndRemoveAndIgnoreAGroup()
+        WriteTwoExactGroups()
+        Dim form = OpenForm()
+        Scan(form)
+        Dim grid = GetField(Of DataGridView)(form, "_grid")
+        Dim clickCell = Sub(row As Integer, column As String)
+                            grid.Rows(row).Cells(column).Value = Not Convert.ToBoolean(grid.Rows(row).Cells(column).Value)
+                            CallPrivate(form, "GridCellContentClick", grid, New DataGridViewCellEventArgs(grid.Columns(column).Index, row))
+                        End Sub
+
+        GetField(Of Button)(form, "_btnAutoSelect").PerformClick()
+        Assert.Equal({"a.bmp", "b.bmp"}, Marked(form, "Keep"))
+        Assert.Equal({"a.png", "b.png"}, Marked(form, "Select"))
+
+        GetField(Of Button)(form, "_btnClearSelection").PerformClick()
+        Assert.Empty(Marked(form, "Select"))
+
+        grid.Rows(1).Selected = True
+        GetField(Of Button)(form, "_btnKeepSelected").PerformClick()
+        Assert.Equal({"a.png", "b.bmp"}, Marked(form, "Keep"))
+
+        clickCell(1, "Select")
+        Assert.Equal({"a.bmp", "b.bmp"}, Marked(form, "Keep"))
+        clickCell(3, "Keep")
+        Assert.Equal({"a.bmp", "b.png"}, Marked(form, "Keep"))
+
+        grid.Rows(2).Selected = True
+        GetField(Of Button)(form, "_btnIgnoreGroup").PerformClick()
+        Assert.Equal({"a.bmp", "a.png"}, Rows(form).Select(Function(r) DirectCast(r.Tag, ImageRecord).FileName).ToArray())
+        Assert.Single(GetField(Of List(Of List(Of ImageRecord)))(form, "_currentGroups"))
+    End Sub
+
+    <Fact>
+    Public Sub ValidateKeepOnePerGroupRefusesASelectionThatEmptiesAGroup()
+        WriteTwoExactGroups()
+        Dim form = OpenForm()
+        Scan(form)
+        Dim records = Rows(form).Select(Function(r) DirectCast(r.Tag, ImageRecord)).ToList()
+
+        Assert.True(CBool(CallPrivate(form, "ValidateKeepOnePerGroup", New List(Of ImageRecord) From {records(0), records(2)})))
+        Assert.False(CBool(CallPrivate(form, "ValidateKeepOnePerGroup", New List(Of ImageRecord) From {records(2), records(3)})))
+    End Sub
+
+    <Fact>
+    Public Sub ClearImageCacheForgetsTheScannedImages()
+        WriteTwoExactGroups()
+        Dim form = OpenForm()
+        Scan(form)
+        Dim photo As New FileInfo(Path.Combine(Root, "a.png"))
+        Dim cached As CachedImageInfo = Nothing
+        Assert.True(New ImageCacheService().TryGet(photo.FullName, photo.Length, photo.LastWriteTimeUtc.Ticks, cached))
+
+        Assert.Single(CloseModalForms(Sub() MenuItem(form, "Clear image cache").PerformClick()))
+
+        Assert.False(New ImageCacheService().TryGet(photo.FullName, photo.Length, photo.LastWriteTimeUtc.Ticks, cached))
+    End Sub
+
+    <Fact>
+    Public Sub DarkModeRecoloursTheFormAndItsComparisonAndIsSaved()
+        WriteTwoExactGroups()
+        Dim form = OpenForm()
+        Scan(form)
+
+        MenuItem(form, "Dark mode").PerformClick()
+        Rows(form)(0).Selected = True
+        Dim comparison = Assert.Single(CloseModalForms(Sub() GetField(Of Button)(form, "_btnCompare").PerformClick()))
+
+        Dim dark = Color.FromArgb(31, 31, 31).ToArgb()
+        Assert.Equal(dark, form.BackColor.ToArgb())
+        Assert.IsType(Of ImageComparisonForm)(comparison)
+        Assert.Equal(dark, comparison.BackColor.ToArgb())
+        Assert.Equal("Dark", SettingsService.LoadSettings().Theme)
+    End Sub
+
+    <Fact>
+    Public Sub CheckForUpdatesStopsWhileTheManifestAddressIsTheExample()
+        Dim form = OpenForm()
+        Dim status = GetField(Of Label)(form, "_lblStatus")
+        Dim before = status.Text
+
+        Dim boxes = CloseModalForms(Sub() MenuItem(form, "Check for updates").PerformClick())
+
+        Assert.Equal("ImageTwin Updates", Assert.Single(boxes).Text)
+        Assert.Equal(before, status.Text)
+    End Sub
+End Class
