@@ -188,4 +188,21 @@ Public Class ImageFinderFormTests
         Assert.Equal("ImageTwin Updates", Assert.Single(boxes).Text)
         Assert.Equal(before, status.Text)
     End Sub
+
+    <Fact>
+    Public Sub ExclusionsDialogRemovesAFolderAndTheListIsSaved()
+        Dim kept = Path.Combine(Root, "kept")
+        SettingsService.SaveSettings(New AppSettings With {.ExcludedFolders = New List(Of String) From {Path.Combine(Root, "gone"), kept}})
+        Dim form = OpenForm()
+
+        CloseModalForms(Sub() GetField(Of Button)(form, "_btnExclusions").PerformClick(),
+                        Sub(dialog)
+                            GetField(Of ListBox)(dialog, "_list").SelectedIndex = 0
+                            Dim buttons = dialog.Controls(0).Controls.OfType(Of FlowLayoutPanel)().Single().Controls.OfType(Of Button)()
+                            buttons.Single(Function(b) b.Text = "Remove").PerformClick()
+                            buttons.Single(Function(b) b.Text = "OK").PerformClick()
+                        End Sub)
+
+        Assert.Equal({kept}, SettingsService.LoadSettings().ExcludedFolders)
+    End Sub
 End Class

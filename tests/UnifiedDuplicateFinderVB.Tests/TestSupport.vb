@@ -87,21 +87,21 @@ Public MustInherit Class TestBase
     End Sub
 
     ''' <summary>
-    ''' Runs an action that opens modal windows (a message box or a finder), and closes each of them
-    ''' from a timer on the same thread; returns the windows that it closed.
+    ''' Runs an action that opens modal windows (a message box, a finder or a dialog), and closes each
+    ''' of them from a timer on the same thread, or hands it to answer; returns the windows it saw.
     ''' </summary>
-    Protected Shared Function CloseModalForms(action As Action) As List(Of Form)
-        Dim closed As New List(Of Form)()
+    Protected Shared Function CloseModalForms(action As Action, Optional answer As Action(Of Form) = Nothing) As List(Of Form)
+        Dim seen As New List(Of Form)()
         Using closer As New Timer() With {.Interval = 100}
             AddHandler closer.Tick, Sub()
-                                        For Each dialog In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Modal).ToList()
-                                            closed.Add(dialog)
-                                            dialog.Close()
+                                        For Each dialog In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Modal AndAlso Not seen.Contains(f)).ToList()
+                                            seen.Add(dialog)
+                                            If answer Is Nothing Then dialog.Close() Else answer(dialog)
                                         Next
                                     End Sub
             closer.Start()
             action()
         End Using
-        Return closed
+        Return seen
     End Function
 End Class
