@@ -12,7 +12,7 @@ Public Class FileFinderFormTests
     End Function
 
     Private Shared Function CheckedNames(form As Form) As String()
-        Return GetField(Of DataGridView)(form, "_grid").Rows.Cast(Of DataGridViewRow)().
+        Return GridRows(form).
             Where(Function(r) Convert.ToBoolean(r.Cells("Checked").Value)).
             Select(Function(r) Convert.ToString(r.Cells("FileName").Value)).ToArray()
     End Function
@@ -36,10 +36,8 @@ Public Class FileFinderFormTests
         GetField(Of Button)(form, "_btnClearChecks").PerformClick()
         Assert.Empty(CheckedNames(form))
 
-        Dim records = GetField(Of DataGridView)(form, "_grid").Rows.Cast(Of DataGridViewRow)().Select(Function(r) r.Tag).ToList()
-        Dim selection = DirectCast(Activator.CreateInstance(GetType(List(Of )).MakeGenericType(records(0).GetType())), Collections.IList)
-        selection.Add(records(0))
-        selection.Add(records(1))
+        Dim records = GridRows(form).Select(Function(r) r.Tag).ToList()
+        Dim selection = TypedList({records(0), records(1)})
         Assert.True(CBool(CallPrivate(form, "ValidateKeepOnePerGroup", selection)))
         selection.Add(records(2))
         Assert.False(CBool(CallPrivate(form, "ValidateKeepOnePerGroup", selection)))
@@ -59,7 +57,7 @@ Public Class FileFinderFormTests
         Dim batchSize = GetField(Of ComboBox)(form, "_batchSize")
         batchSize.Items.Add(2)
         batchSize.SelectedItem = 2
-        Dim names = Function() GetField(Of DataGridView)(form, "_grid").Rows.Cast(Of DataGridViewRow)().Select(Function(r) Convert.ToString(r.Cells("FileName").Value)).ToArray()
+        Dim names = Function() GridRows(form).Select(Function(r) Convert.ToString(r.Cells("FileName").Value)).ToArray()
 
         Scan(form)
         Assert.Equal({"a1" & extension, "a2" & extension}, names())

@@ -9,12 +9,8 @@ Public Class ImageFinderFormTests
         Return form
     End Function
 
-    Private Shared Function Rows(form As ImageFinderForm) As List(Of DataGridViewRow)
-        Return GetField(Of DataGridView)(form, "_grid").Rows.Cast(Of DataGridViewRow)().ToList()
-    End Function
-
     Private Shared Function Marked(form As ImageFinderForm, column As String) As String()
-        Return Rows(form).Where(Function(r) Convert.ToBoolean(r.Cells(column).Value)).Select(Function(r) DirectCast(r.Tag, ImageRecord).FileName).ToArray()
+        Return GridRows(form).Where(Function(r) Convert.ToBoolean(r.Cells(column).Value)).Select(Function(r) DirectCast(r.Tag, ImageRecord).FileName).ToArray()
     End Function
 
     Private Shared Function MenuItem(form As ImageFinderForm, text As String) As ToolStripMenuItem
@@ -60,8 +56,8 @@ Public Class ImageFinderFormTests
 
         Scan(form)
 
-        Assert.Equal(4, Rows(form).Count)
-        Assert.All(Rows(form), Sub(r) Assert.IsAssignableFrom(Of Image)(r.Cells("Thumbnail").Value))
+        Assert.Equal(4, GridRows(form).Count)
+        Assert.All(GridRows(form), Sub(r) Assert.IsAssignableFrom(Of Image)(r.Cells("Thumbnail").Value))
         Assert.Equal({"a.bmp", "b.bmp"}, Marked(form, "Keep"))
         Assert.Empty(Marked(form, "Select"))
         Assert.StartsWith("2" & Environment.NewLine, GetField(Of Label)(form, "_lblGroups").Text)
@@ -79,7 +75,7 @@ Public Class ImageFinderFormTests
 
         Scan(form)
 
-        Assert.Equal(4, Rows(form).Count)
+        Assert.Equal(4, GridRows(form).Count)
         Assert.Equal({"big.png"}, Marked(form, "Keep"))
         GetField(Of ComboBox)(form, "_preferredFormat").SelectedItem = ".jpg"
         For Each rule In {("Largest file", "wide.bmp"), ("Oldest file", "small.bmp"), ("Newest file", "mid.jpg"), ("Preferred format", "mid.jpg"), ("Highest resolution", "big.png")}
@@ -97,9 +93,9 @@ Public Class ImageFinderFormTests
         batchSize.SelectedItem = 2
 
         Scan(form)
-        Assert.Equal({"a.bmp", "a.png"}, Rows(form).Select(Function(r) DirectCast(r.Tag, ImageRecord).FileName).ToArray())
+        Assert.Equal({"a.bmp", "a.png"}, GridRows(form).Select(Function(r) DirectCast(r.Tag, ImageRecord).FileName).ToArray())
         Scan(form)
-        Assert.Equal({"b.bmp", "b.png"}, Rows(form).Select(Function(r) DirectCast(r.Tag, ImageRecord).FileName).ToArray())
+        Assert.Equal({"b.bmp", "b.png"}, GridRows(form).Select(Function(r) DirectCast(r.Tag, ImageRecord).FileName).ToArray())
     End Sub
 
     <Fact>
@@ -131,7 +127,7 @@ Public Class ImageFinderFormTests
 
         grid.Rows(2).Selected = True
         GetField(Of Button)(form, "_btnIgnoreGroup").PerformClick()
-        Assert.Equal({"a.bmp", "a.png"}, Rows(form).Select(Function(r) DirectCast(r.Tag, ImageRecord).FileName).ToArray())
+        Assert.Equal({"a.bmp", "a.png"}, GridRows(form).Select(Function(r) DirectCast(r.Tag, ImageRecord).FileName).ToArray())
         Assert.Single(GetField(Of List(Of List(Of ImageRecord)))(form, "_currentGroups"))
     End Sub
 
@@ -140,7 +136,7 @@ Public Class ImageFinderFormTests
         WriteTwoExactGroups()
         Dim form = OpenForm()
         Scan(form)
-        Dim records = Rows(form).Select(Function(r) DirectCast(r.Tag, ImageRecord)).ToList()
+        Dim records = GridRows(form).Select(Function(r) DirectCast(r.Tag, ImageRecord)).ToList()
 
         Assert.True(CBool(CallPrivate(form, "ValidateKeepOnePerGroup", New List(Of ImageRecord) From {records(0), records(2)})))
         Assert.False(CBool(CallPrivate(form, "ValidateKeepOnePerGroup", New List(Of ImageRecord) From {records(2), records(3)})))
@@ -167,7 +163,7 @@ Public Class ImageFinderFormTests
         Scan(form)
 
         MenuItem(form, "Dark mode").PerformClick()
-        Rows(form)(0).Selected = True
+        GridRows(form)(0).Selected = True
         Dim comparison = Assert.Single(CloseModalForms(Sub() GetField(Of Button)(form, "_btnCompare").PerformClick()))
 
         Dim dark = Color.FromArgb(31, 31, 31).ToArgb()

@@ -65,6 +65,22 @@ Public MustInherit Class TestBase
         Return target.GetType().GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(target, args)
     End Function
 
+    Protected Shared Function GridRows(form As Form) As List(Of DataGridViewRow)
+        Return GetField(Of DataGridView)(form, "_grid").Rows.Cast(Of DataGridViewRow)().ToList()
+    End Function
+
+    ''' <summary>
+    ''' Puts the given row records into a List of their own private type, as the form's selection
+    ''' checks take it.
+    ''' </summary>
+    Protected Shared Function TypedList(items As IEnumerable(Of Object)) As Collections.IList
+        Dim list = DirectCast(Activator.CreateInstance(GetType(List(Of )).MakeGenericType(items.First().GetType())), Collections.IList)
+        For Each item In items
+            list.Add(item)
+        Next
+        Return list
+    End Function
+
     ''' <summary>
     ''' Pumps the form's messages until the condition holds, so an Async Sub on the form can finish.
     ''' </summary>

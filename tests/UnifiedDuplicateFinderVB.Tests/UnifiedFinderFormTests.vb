@@ -18,10 +18,6 @@ Public Class UnifiedFinderFormTests
         Return form
     End Function
 
-    Private Shared Function GridRows(form As UnifiedFinderForm) As List(Of DataGridViewRow)
-        Return GetField(Of DataGridView)(form, "_grid").Rows.Cast(Of DataGridViewRow)().ToList()
-    End Function
-
     Private Shared Function Checked(row As DataGridViewRow, column As String) As Boolean
         Return Convert.ToBoolean(row.Cells(column).Value)
     End Function
@@ -101,9 +97,7 @@ Public Class UnifiedFinderFormTests
         Dim form = OpenForm()
         Scan(form)
         Dim tags = GridRows(form).Select(Function(r) r.Tag).ToList()
-        Dim selection = DirectCast(Activator.CreateInstance(GetType(List(Of )).MakeGenericType(tags(0).GetType())), Collections.IList)
-        selection.Add(tags(1))
-        selection.Add(tags(3))
+        Dim selection = TypedList({tags(1), tags(3)})
 
         Assert.True(CBool(CallPrivate(form, "ConfirmSafeSelection", selection)))
 
