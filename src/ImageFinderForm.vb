@@ -100,6 +100,8 @@ Public NotInheritable Class ImageFinderForm
             .AllowDrop = True
         }
         folderTable.Controls.Add(dragLabel, 1, 0)
+        AddHandler dragLabel.DragEnter, AddressOf FolderDragEnter
+        AddHandler dragLabel.DragDrop, AddressOf FolderDragDrop
 
         _folders.Dock = DockStyle.Fill
         _folders.HorizontalScrollbar = True

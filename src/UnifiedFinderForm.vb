@@ -1397,6 +1397,7 @@ Partial Public NotInheritable Class UnifiedFinderForm
 
         _isScanning = True
         _isPaused = False
+        _btnPause.Text = "Pause"
         ' Any pause left over from an earlier run is released so the new batch does not start
         ' blocked.
         _pauseController.Resume()

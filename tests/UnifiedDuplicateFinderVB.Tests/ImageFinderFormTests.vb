@@ -13,12 +13,6 @@ Public Class ImageFinderFormTests
         Return GridRows(form).Where(Function(r) Convert.ToBoolean(r.Cells(column).Value)).Select(Function(r) DirectCast(r.Tag, ImageRecord).FileName).ToArray()
     End Function
 
-    Private Shared Function MenuItem(form As ImageFinderForm, text As String) As ToolStripMenuItem
-        Return GetField(Of MenuStrip)(form, "_menu").Items.Cast(Of ToolStripMenuItem)().
-            SelectMany(Function(menu) menu.DropDownItems.OfType(Of ToolStripMenuItem)()).
-            Single(Function(item) item.Text = text)
-    End Function
-
     ''' <summary>
     ''' Two groups of the same pixels: a.bmp with a.png, and b.bmp with b.png.
     ''' </summary>
@@ -200,5 +194,63 @@ Public Class ImageFinderFormTests
                         End Sub)
 
         Assert.Equal({kept}, SettingsService.LoadSettings().ExcludedFolders)
+    End Sub
+
+    <Fact>
+    Public Sub AFolderDroppedOnTheDragLabelIsListed()
+        Dim other = Directory.CreateDirectory(Path.Combine(Root, "other")).FullName
+        Dim form = OpenForm()
+        Dim all As New List(Of Control) From {form}
+        Dim index = 0
+        Do While index < all.Count
+            all.AddRange(all(index).Controls.Cast(Of Control)())
+            index += 1
+        Loop
+        Dim label = all.OfType(Of Label)().Single(Function(l) l.Text = "or drag folders here")
+        Dim drop As New DragEventArgs(New DataObject(DataFormats.FileDrop, {other}), 0, 0, 0, DragDropEffects.Copy, DragDropEffects.None)
+
+        CallPrivate(label, "OnDragEnter", drop)
+        CallPrivate(label, "OnDragDrop", drop)
+
+        Assert.Equal(DragDropEffects.Copy, drop.Effect)
+        Assert.Equal({Root, other}, GetField(Of ListBox)(form, "_folders").Items.Cast(Of String)().ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub RecycleDeleteAndMoveActOnTheCheckedImages()
+        For Each name In {"a.png", "b.png", "a.bmp", "b.bmp"}
+            WriteImage(name, 30, 20, 1, If(name.EndsWith(".png"), ImageFormat.Png, ImageFormat.Bmp))
+        Next
+        Dim target = Directory.CreateDirectory(Path.Combine(Root, "moved")).FullName
+        Dim form = OpenForm()
+        Scan(form)
+        Dim check = Sub(name As String) GridRows(form).Single(Function(r) DirectCast(r.Tag, ImageRecord).FileName = name).Cells("Select").Value = True
+
+        check("a.png")
+        CloseModalForms(Sub() GetField(Of Button)(form, "_btnRecycle").PerformClick(), Accept())
+        check("b.png")
+        CloseModalForms(Sub() GetField(Of Button)(form, "_btnDeletePermanent").PerformClick(), Accept())
+        check("b.bmp")
+        CloseModalForms(Sub() GetField(Of Button)(form, "_btnMove").PerformClick(), Accept(target))
+
+        Assert.Equal({"a.bmp"}, Directory.GetFiles(Root).Select(AddressOf Path.GetFileName).ToArray())
+        Assert.True(File.Exists(Path.Combine(target, "b.bmp")))
+        Assert.Equal({"a.bmp"}, GridRows(form).Select(Function(r) DirectCast(r.Tag, ImageRecord).FileName).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub ExportWritesEachGroupWithItsMarks()
+        WriteTwoExactGroups()
+        Dim form = OpenForm()
+        Scan(form)
+        Dim report = Path.Combine(Root, "report.csv")
+
+        Dim boxes = CloseModalForms(Sub() GetField(Of Button)(form, "_btnExport").PerformClick(), Accept(report))
+
+        Assert.Equal("ImageTwin", boxes.Last().Text)
+        Dim lines = File.ReadAllLines(report)
+        Assert.Equal("Group,Keep,SelectedForRemoval,FileName,Width,Height,FileSizeBytes,Folder,FullPath", lines(0))
+        Assert.Equal({"1,""True"",""False"",""a.bmp""", "1,""False"",""False"",""a.png""", "2,""True"",""False"",""b.bmp""", "2,""False"",""False"",""b.png"""},
+                     lines.Skip(1).Select(Function(line) String.Join(",", line.Split(","c).Take(4))).ToArray())
     End Sub
 End Class

@@ -57,8 +57,15 @@ Public MustInherit Class TestBase
         Return fullPath
     End Function
 
+    ''' <summary>
+    ''' Reads a private field, declared on the object's own type or on one of its base types.
+    ''' </summary>
     Protected Shared Function GetField(Of T)(target As Object, name As String) As T
-        Return DirectCast(target.GetType().GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(target), T)
+        Dim type = target.GetType()
+        Do While type.GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance) Is Nothing
+            type = type.BaseType
+        Loop
+        Return DirectCast(type.GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(target), T)
     End Function
 
     Protected Shared Function CallPrivate(target As Object, name As String, ParamArray args As Object()) As Object
@@ -79,6 +86,12 @@ Public MustInherit Class TestBase
             list.Add(item)
         Next
         Return list
+    End Function
+
+    Protected Shared Function MenuItem(form As Form, text As String) As ToolStripMenuItem
+        Return form.MainMenuStrip.Items.Cast(Of ToolStripMenuItem)().
+            SelectMany(Function(menu) menu.DropDownItems.OfType(Of ToolStripMenuItem)()).
+            Single(Function(item) item.Text = text)
     End Function
 
     ''' <summary>
@@ -119,5 +132,24 @@ Public MustInherit Class TestBase
             action()
         End Using
         Return seen
+    End Function
+
+    ''' <summary>
+    ''' Answers Mono's modal windows as a person would, for CloseModalForms: Yes or OK in a message
+    ''' box, and in a folder or save dialog the given path, then OK or Save.
+    ''' </summary>
+    Protected Shared Function Accept(Optional choice As String = Nothing) As Action(Of Form)
+        Return Sub(dialog)
+                   Dim owner = dialog.GetType().GetField("owner", BindingFlags.NonPublic Or BindingFlags.Instance)?.GetValue(dialog)
+                   If TypeOf owner Is FolderBrowserDialog Then
+                       DirectCast(owner, FolderBrowserDialog).SelectedPath = choice
+                       GetField(Of Button)(owner, "okButton").PerformClick()
+                   ElseIf TypeOf owner Is FileDialog Then
+                       GetField(Of ComboBox)(owner, "fileNameComboBox").Text = choice
+                       GetField(Of Button)(owner, "openSaveButton").PerformClick()
+                   Else
+                       GetField(Of Button())(dialog, "buttons").First(Function(b) b IsNot Nothing AndAlso {"Yes", "OK"}.Contains(b.Text.Replace("&", ""))).PerformClick()
+                   End If
+               End Sub
     End Function
 End Class

@@ -126,4 +126,141 @@ Public Class UnifiedFinderFormTests
         Assert.Equal(6, GridRows(form).Select(AddressOf GroupOf).Distinct().Count())
         Assert.Equal("Batch 2 complete", GetField(Of Label)(form, "_batchStatus").Text)
     End Sub
+
+    <Fact>
+    Public Sub DroppedFoldersAreListedAndRemoveTakesTheSelectedOneOut()
+        Dim other = Directory.CreateDirectory(Path.Combine(Root, "other")).FullName
+        Dim form = OpenForm()
+        Dim drop As New DragEventArgs(New DataObject(DataFormats.FileDrop, {other, WriteFile("note.txt", "x"), Path.Combine(Root, "missing")}), 0, 0, 0, DragDropEffects.Copy, DragDropEffects.None)
+
+        CallPrivate(form, "OnDragEnter", drop)
+        CallPrivate(form, "OnDragDrop", drop)
+
+        Assert.Equal(DragDropEffects.Copy, drop.Effect)
+        Dim folders = GetField(Of ListBox)(form, "_folders")
+        Assert.Equal({Root, other}, folders.Items.Cast(Of String)().ToArray())
+        folders.SelectedIndex = 0
+        GetField(Of Button)(form, "_btnRemoveFolder").PerformClick()
+        Assert.Equal({other}, folders.Items.Cast(Of String)().ToArray())
+    End Sub
+
+    ''' <summary>
+    ''' Documents are scanned before images, and two large ones keep that part running, so Pause
+    ''' and Cancel, clicked at once, reach the scan before its images are read.
+    ''' </summary>
+    <Fact>
+    Public Sub PauseHoldsAnImageScanAndCancelEndsOneWithPauseReadyForTheNext()
+        WriteOneGroupOfEachKind()
+        For Each name In {"large-a.txt", "large-b.txt"}
+            File.WriteAllBytes(Path.Combine(Root, name), New Byte(16 * 1024 * 1024 - 1) {})
+        Next
+        Dim form = OpenForm()
+        Dim types = GetField(Of CheckedListBox)(form, "_types")
+        For index = 0 To types.Items.Count - 1
+            types.SetItemChecked(index, Convert.ToString(types.Items(index)) <> "Videos")
+        Next
+        Dim scanButton = GetField(Of Button)(form, "_btnScan")
+        Dim pause = GetField(Of Button)(form, "_btnPause")
+
+        scanButton.PerformClick()
+        pause.PerformClick()
+        GetField(Of Button)(form, "_btnCancel").PerformClick()
+        PumpUntil(Function() scanButton.Enabled)
+        Assert.Equal("Scan cancelled.", GetField(Of Label)(form, "_status").Text)
+
+        scanButton.PerformClick()
+        Assert.Equal("Pause", pause.Text)
+        pause.PerformClick()
+        Dim held = DateTime.UtcNow.AddSeconds(1)
+        PumpUntil(Function() DateTime.UtcNow > held)
+        Dim images = Function() GridRows(form).Where(Function(r) Convert.ToString(r.Cells("Kind").Value) = "Image").Count()
+        Assert.False(scanButton.Enabled)
+        Assert.Equal(0, images())
+        pause.PerformClick()
+        PumpUntil(Function() scanButton.Enabled)
+        Assert.Equal(2, images())
+    End Sub
+
+    <Fact>
+    Public Sub MoveRecycleAndDeleteTakeTheFilesMarkedRemoveAwayWithTheirRows()
+        WriteOneGroupOfEachKind()
+        Dim target = Directory.CreateDirectory(Path.Combine(Root, "moved")).FullName
+        Dim form = OpenForm()
+        Scan(form)
+        GetField(Of Button)(form, "_btnClear").PerformClick()
+        Dim markLastOf = Function(kind As String)
+                             Dim row = GridRows(form).Last(Function(r) Convert.ToString(r.Cells("Kind").Value) = kind)
+                             row.Cells("Remove").Value = True
+                             Return Path.Combine(Convert.ToString(row.Cells("Folder").Value), Convert.ToString(row.Cells("File").Value))
+                         End Function
+
+        Dim moved = markLastOf("Document")
+        CloseModalForms(Sub() GetField(Of Button)(form, "_btnMove").PerformClick(), Accept(target))
+        Assert.True(File.Exists(Path.Combine(target, Path.GetFileName(moved))))
+        Assert.False(File.Exists(moved))
+
+        Dim recycled = markLastOf("Image")
+        CloseModalForms(Sub() GetField(Of Button)(form, "_btnRecycle").PerformClick(), Accept())
+        Assert.False(File.Exists(recycled))
+
+        Dim deleted = markLastOf("Video")
+        Dim boxes = CloseModalForms(Sub() GetField(Of Button)(form, "_btnDelete").PerformClick(), Accept())
+        Assert.Equal({"Permanent deletion", "Final confirmation"}, boxes.Select(Function(b) b.Text).ToArray())
+        Assert.False(File.Exists(deleted))
+
+        Assert.Equal({"Document", "Image", "Video"}, GridRows(form).Select(Function(r) Convert.ToString(r.Cells("Kind").Value)).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub ExportWritesAHeaderAndOneLinePerRowWithItsMarks()
+        WriteOneGroupOfEachKind()
+        Dim form = OpenForm()
+        Scan(form)
+        Dim report = Path.Combine(Root, "report.csv")
+
+        CloseModalForms(Sub() GetField(Of Button)(form, "_btnExport").PerformClick(), Accept(report))
+
+        Dim lines = File.ReadAllLines(report)
+        Assert.Equal("Action,Keep,Type,Group,File,SizeBytes,Modified,Details,Path", lines(0))
+        Assert.Equal(GridRows(form).Select(Function(r) If(Checked(r, "Remove"), """Remove"",""""", """"",""Keep""")).ToArray(),
+                     lines.Skip(1).Select(Function(line) String.Join(",", line.Split(","c).Take(2))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub CompareShowsOneTilePerImageOfTheGroup()
+        WriteOneGroupOfEachKind()
+        WriteImage("photo-c.png", 30, 20, 1, ImageFormat.Png)
+        Dim form = OpenForm()
+        Scan(form)
+        GetField(Of DataGridView)(form, "_grid").CurrentCell = GridRows(form).First(Function(r) Convert.ToString(r.Cells("Kind").Value) = "Image").Cells("File")
+        Dim tiles As Integer
+
+        Dim shown = CloseModalForms(Sub() GetField(Of Button)(form, "_btnCompare").PerformClick(),
+                                    Sub(dialog)
+                                        tiles = dialog.Controls.OfType(Of FlowLayoutPanel)().Single().Controls.Count
+                                        dialog.Close()
+                                    End Sub)
+
+        Assert.IsType(Of ImageComparisonForm)(Assert.Single(shown))
+        Assert.Equal(3, tiles)
+    End Sub
+
+    <Fact>
+    Public Sub ScanHistoryListsTheScansAndAFreshScanEmptiesTheGrid()
+        WriteOneGroupOfEachKind()
+        Dim form = OpenForm()
+        Scan(form)
+        Dim listed As Integer
+
+        CloseModalForms(Sub() MenuItem(form, "Scan history").PerformClick(),
+                        Sub(dialog)
+                            listed = dialog.Controls.OfType(Of DataGridView)().Single().Rows.Count
+                            dialog.Close()
+                        End Sub)
+        MenuItem(form, "Start a fresh scan").PerformClick()
+
+        Assert.Equal(1, listed)
+        Assert.Empty(GridRows(form))
+        Assert.Equal("No scan yet", GetField(Of Label)(form, "_batchStatus").Text)
+    End Sub
 End Class
