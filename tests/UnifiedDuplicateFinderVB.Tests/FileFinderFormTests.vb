@@ -102,7 +102,7 @@ Public Class FileFinderFormTests
     Public Sub CancelLeavesTheNextBatchWhereItWas(formType As Type, extension As String)
         ' The first batch's two large files keep the scan running while Cancel is clicked.
         For Each name In {"a1", "a2"}
-            File.WriteAllBytes(Path.Combine(Root, name & extension), New Byte(16 * 1024 * 1024 - 1) {})
+            WriteLargeFile(name & extension)
         Next
         For Each name In {"b1", "b2"}
             WriteFile(name & extension, "second")

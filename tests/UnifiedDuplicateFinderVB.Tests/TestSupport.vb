@@ -38,6 +38,14 @@ Public MustInherit Class TestBase
     End Function
 
     ''' <summary>
+    ''' Writes 16 MB of zero bytes. Hashing two such files keeps a scan running long enough for a
+    ''' test to click Pause or Cancel while it runs.
+    ''' </summary>
+    Protected Sub WriteLargeFile(relativePath As String)
+        File.WriteAllBytes(Path.Combine(Root, relativePath), New Byte(16 * 1024 * 1024 - 1) {})
+    End Sub
+
+    ''' <summary>
     ''' Draws a picture that depends on the seed, as smooth waves that keep
     ''' their shape when the picture is resized, and saves it in the given format.
     ''' </summary>

@@ -26,6 +26,10 @@ Public Class UnifiedFinderFormTests
         Return Convert.ToString(row.Cells("Group").Value)
     End Function
 
+    Private Shared Function KindOf(row As DataGridViewRow) As String
+        Return Convert.ToString(row.Cells("Kind").Value)
+    End Function
+
     <Fact>
     Public Sub ScanFillsTheGridWithOneKeepPerGroupAndRecordsHistory()
         WriteOneGroupOfEachKind()
@@ -34,7 +38,7 @@ Public Class UnifiedFinderFormTests
         Scan(form)
 
         Dim rows = GridRows(form)
-        Assert.Equal({"Document", "Document", "Image", "Image", "Video", "Video"}, rows.Select(Function(r) Convert.ToString(r.Cells("Kind").Value)).ToArray())
+        Assert.Equal({"Document", "Document", "Image", "Image", "Video", "Video"}, rows.Select(AddressOf KindOf).ToArray())
         For Each group In rows.GroupBy(AddressOf GroupOf)
             Assert.Equal(1, group.Count(Function(r) Checked(r, "Keep")))
             Assert.Equal(1, group.Count(Function(r) Checked(r, "Remove")))
@@ -152,7 +156,7 @@ Public Class UnifiedFinderFormTests
     Public Sub PauseHoldsAnImageScanAndCancelEndsOneWithPauseReadyForTheNext()
         WriteOneGroupOfEachKind()
         For Each name In {"large-a.txt", "large-b.txt"}
-            File.WriteAllBytes(Path.Combine(Root, name), New Byte(16 * 1024 * 1024 - 1) {})
+            WriteLargeFile(name)
         Next
         Dim form = OpenForm()
         Dim types = GetField(Of CheckedListBox)(form, "_types")
@@ -173,7 +177,7 @@ Public Class UnifiedFinderFormTests
         pause.PerformClick()
         Dim held = DateTime.UtcNow.AddSeconds(1)
         PumpUntil(Function() DateTime.UtcNow > held)
-        Dim images = Function() GridRows(form).Where(Function(r) Convert.ToString(r.Cells("Kind").Value) = "Image").Count()
+        Dim images = Function() GridRows(form).Where(Function(r) KindOf(r) = "Image").Count()
         Assert.False(scanButton.Enabled)
         Assert.Equal(0, images())
         pause.PerformClick()
@@ -189,7 +193,7 @@ Public Class UnifiedFinderFormTests
         Scan(form)
         GetField(Of Button)(form, "_btnClear").PerformClick()
         Dim markLastOf = Function(kind As String)
-                             Dim row = GridRows(form).Last(Function(r) Convert.ToString(r.Cells("Kind").Value) = kind)
+                             Dim row = GridRows(form).Last(Function(r) KindOf(r) = kind)
                              row.Cells("Remove").Value = True
                              Return Path.Combine(Convert.ToString(row.Cells("Folder").Value), Convert.ToString(row.Cells("File").Value))
                          End Function
@@ -208,7 +212,7 @@ Public Class UnifiedFinderFormTests
         Assert.Equal({"Permanent deletion", "Final confirmation"}, boxes.Select(Function(b) b.Text).ToArray())
         Assert.False(File.Exists(deleted))
 
-        Assert.Equal({"Document", "Image", "Video"}, GridRows(form).Select(Function(r) Convert.ToString(r.Cells("Kind").Value)).ToArray())
+        Assert.Equal({"Document", "Image", "Video"}, GridRows(form).Select(AddressOf KindOf).ToArray())
     End Sub
 
     <Fact>
@@ -232,7 +236,7 @@ Public Class UnifiedFinderFormTests
         WriteImage("photo-c.png", 30, 20, 1, ImageFormat.Png)
         Dim form = OpenForm()
         Scan(form)
-        GetField(Of DataGridView)(form, "_grid").CurrentCell = GridRows(form).First(Function(r) Convert.ToString(r.Cells("Kind").Value) = "Image").Cells("File")
+        GetField(Of DataGridView)(form, "_grid").CurrentCell = GridRows(form).First(Function(r) KindOf(r) = "Image").Cells("File")
         Dim tiles As Integer
 
         Dim shown = CloseModalForms(Sub() GetField(Of Button)(form, "_btnCompare").PerformClick(),
