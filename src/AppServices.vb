@@ -1,4 +1,4 @@
-Friend NotInheritable Class PauseController
+Public NotInheritable Class PauseController
     Implements IDisposable
 
     ''' <summary>

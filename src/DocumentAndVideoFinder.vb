@@ -44,7 +44,7 @@ Public NotInheritable Class DocumentScanner
 ".ppt", ".pptx", ".pptm", ".pps", ".ppsx", ".ppsm", ".pot", ".potx", ".potm", ".rtf", ".txt", ".csv", ".odt", ".ods",
 ".odp", ".ott", ".ots", ".otp", ".wps", ".wpd"}
 
-    Public Function ScanBatch(ByVal roots As IReadOnlyList(Of String), ByVal includeSubfolders As Boolean, ByVal startIndex As Long, ByVal batchSize As Integer, ByVal progress As IProgress(Of ScanProgressInfo), ByVal cancellationToken As Threading.CancellationToken) As BatchScanResult
+    Public Function ScanBatch(ByVal roots As IReadOnlyList(Of String), ByVal includeSubfolders As Boolean, ByVal startIndex As Long, ByVal batchSize As Integer, ByVal progress As IProgress(Of ScanProgressInfo), ByVal cancellationToken As Threading.CancellationToken, Optional ByVal pauseController As PauseController = Nothing) As BatchScanResult
         Dim candidates = EnumerateBatch(roots, includeSubfolders, startIndex, batchSize, progress, cancellationToken)
         ' ReachedEnd is set only by a short batch; when the last batch fills exactly, the next
         ' call finds nothing and returns an empty result.
@@ -77,6 +77,7 @@ Public NotInheritable Class DocumentScanner
         Dim processed = 0
         For Each filePath In sizeGroups
             cancellationToken.ThrowIfCancellationRequested()
+            If pauseController IsNot Nothing Then pauseController.Wait(cancellationToken)
             Try
                 Dim fileInfo As New FileInfo(filePath)
                 Dim hash = ComputeSha256(filePath, cancellationToken)

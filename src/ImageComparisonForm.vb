@@ -46,6 +46,8 @@ Friend NotInheritable Class ImageComparisonForm
                     End Using
                 Catch
                 End Try
+                ' A PictureBox does not dispose its image, so the bitmap goes with the box.
+                AddHandler pic.Disposed, Sub(box, args) DirectCast(box, PictureBox).Image?.Dispose()
 
                 tile.Controls.Add(pic)
                 tile.Controls.Add(caption)

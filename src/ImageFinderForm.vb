@@ -735,23 +735,25 @@ Public NotInheritable Class ImageFinderForm
     End Function
 
     ''' <summary>
-    ''' Syncs the view with the disk after files are removed: rows whose file is gone are deleted,
-    ''' and groups left with one file or none are dropped. The loop runs backwards so RemoveAt does
-    ''' not shift rows that have not been visited yet.
+    ''' Syncs the view with the disk after files are removed: groups left with one file or none are
+    ''' dropped, then rows whose file is gone or whose group was dropped are deleted with their
+    ''' thumbnails. The loop runs backwards so RemoveAt does not shift rows that have not been
+    ''' visited yet.
     ''' </summary>
     Private Sub RemoveMissingRows()
         ClearPreview()
-        For i As Integer = _grid.Rows.Count - 1 To 0 Step -1
-            Dim record As ImageRecord = TryCast(_grid.Rows(i).Tag, ImageRecord)
-            If record Is Nothing OrElse Not File.Exists(record.FilePath) Then
-                _grid.Rows.RemoveAt(i)
-            End If
-        Next
-
         _currentGroups = _currentGroups.
             Select(Function(group) group.Where(Function(x) File.Exists(x.FilePath)).ToList()).
             Where(Function(group) group.Count > 1).
             ToList()
+
+        For i As Integer = _grid.Rows.Count - 1 To 0 Step -1
+            Dim record As ImageRecord = TryCast(_grid.Rows(i).Tag, ImageRecord)
+            If record Is Nothing OrElse Not _currentGroups.Any(Function(group) group.Contains(record)) Then
+                DisposeThumbnailCell(_grid.Rows(i))
+                _grid.Rows.RemoveAt(i)
+            End If
+        Next
 
         Dim duplicates As Integer = _currentGroups.Sum(Function(group) Math.Max(0, group.Count - 1))
         ' Here recoverable counts every record after the first in each group, not the record
@@ -1059,24 +1061,29 @@ Public NotInheritable Class ImageFinderForm
             End If
             ' Encoding.UTF8 writes a byte order mark. Rows are written in grid display order, with
             ' their current Keep and Remove marks.
-            Using writer As New StreamWriter(dialog.FileName, False, System.Text.Encoding.UTF8)
-                writer.WriteLine("Group,Keep,SelectedForRemoval,FileName,Width,Height,FileSizeBytes,Folder,FullPath")
-                For Each row As DataGridViewRow In _grid.Rows
-                    Dim record As ImageRecord = TryCast(row.Tag, ImageRecord)
-                    If record IsNot Nothing Then
-                        writer.WriteLine(String.Join(",",
-                            record.GroupNumber.ToString(),
-                            Csv(Convert.ToBoolean(If(row.Cells("Keep").Value, False)).ToString()),
-                            Csv(Convert.ToBoolean(If(row.Cells("Select").Value, False)).ToString()),
-                            Csv(record.FileName),
-                            record.Width.ToString(),
-                            record.Height.ToString(),
-                            record.FileSize.ToString(),
-                            Csv(record.FolderName),
-                            Csv(record.FilePath)))
-                    End If
-                Next
-            End Using
+            Try
+                Using writer As New StreamWriter(dialog.FileName, False, System.Text.Encoding.UTF8)
+                    writer.WriteLine("Group,Keep,SelectedForRemoval,FileName,Width,Height,FileSizeBytes,Folder,FullPath")
+                    For Each row As DataGridViewRow In _grid.Rows
+                        Dim record As ImageRecord = TryCast(row.Tag, ImageRecord)
+                        If record IsNot Nothing Then
+                            writer.WriteLine(String.Join(",",
+                                record.GroupNumber.ToString(),
+                                Csv(Convert.ToBoolean(If(row.Cells("Keep").Value, False)).ToString()),
+                                Csv(Convert.ToBoolean(If(row.Cells("Select").Value, False)).ToString()),
+                                Csv(record.FileName),
+                                record.Width.ToString(),
+                                record.Height.ToString(),
+                                record.FileSize.ToString(),
+                                Csv(record.FolderName),
+                                Csv(record.FilePath)))
+                        End If
+                    Next
+                End Using
+            Catch ex As Exception
+                MessageBox.Show(Me, "The report could not be written:" & Environment.NewLine & ex.Message, "Export failed", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                Return
+            End Try
             MessageBox.Show(Me, "Duplicate report exported successfully.", "ImageTwin", MessageBoxButtons.OK, MessageBoxIcon.Information)
         End Using
     End Sub

@@ -192,6 +192,7 @@ Friend NotInheritable Class ImageScanner
         })
 
         Dim hashesComputed As Integer = 0
+        Dim failedImages As New Collections.Concurrent.ConcurrentDictionary(Of ImageRecord, Boolean)()
         ' One core is left free, and at least one worker is always used.
         Dim options As New ParallelOptions With {
             .CancellationToken = cancellationToken,
@@ -231,9 +232,11 @@ Friend NotInheritable Class ImageScanner
                     Throw
                 Catch
                     ' After a failure both hashes are cleared. Exact mode then leaves the image
-                    ' out of grouping through the empty-hash filter.
+                    ' out of grouping through the empty-hash filter, and similar mode through
+                    ' the failed set.
                     item.ExactHash = String.Empty
                     item.PerceptualHash = 0UL
+                    failedImages.TryAdd(item, True)
                 End Try
 
                 ' Several threads run this lambda, so the counter has to be incremented
@@ -252,7 +255,7 @@ Friend NotInheritable Class ImageScanner
 
         Dim groups As List(Of List(Of ImageRecord))
         If similarMode Then
-            groups = BuildSimilarGroups(dimensionMatchImages, similarityPercent)
+            groups = BuildSimilarGroups(dimensionMatchImages.Where(Function(item) Not failedImages.ContainsKey(item)).ToList(), similarityPercent)
         Else
             groups =
                 dimensionMatchImages.
@@ -293,11 +296,12 @@ Friend NotInheritable Class ImageScanner
     Private Shared Function ComputeExactPixelHash(ByVal filePath As String) As String
         Using source As Image = Image.FromFile(filePath)
             ' Every image is redrawn into 32bpp ARGB so that the same pixels stored in different
-            ' formats hash alike. SourceCopy copies alpha as-is instead of blending it.
+            ' formats hash alike. SourceCopy copies alpha as-is instead of blending it. The target
+            ' rectangle keeps the pixel size whatever resolution (DPI) the file stores.
             Using normalized As New Bitmap(source.Width, source.Height, PixelFormat.Format32bppArgb)
                 Using canvas As Graphics = Graphics.FromImage(normalized)
                     canvas.CompositingMode = Drawing2D.CompositingMode.SourceCopy
-                    canvas.DrawImageUnscaled(source, 0, 0)
+                    canvas.DrawImage(source, New Rectangle(0, 0, source.Width, source.Height))
                 End Using
 
                 Dim bounds As New Rectangle(0, 0, normalized.Width, normalized.Height)

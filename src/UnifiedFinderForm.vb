@@ -622,12 +622,12 @@ Partial Public NotInheritable Class UnifiedFinderForm
     End Sub
 
     Private Sub SaveSettings()
-        _settings.ImageFolders.Clear()
+        _settings.ImageFolders = New List(Of String)()
         For Each item In _folders.Items
             _settings.ImageFolders.Add(Convert.ToString(item))
         Next
         ' Persist the selected file types so that the user's choices are restored
-        _settings.SelectedTypes.Clear()
+        _settings.SelectedTypes = New List(Of String)()
         For Each item In _types.CheckedItems
             _settings.SelectedTypes.Add(Convert.ToString(item))
         Next
@@ -652,6 +652,8 @@ Partial Public NotInheritable Class UnifiedFinderForm
     End Sub
 
     Private Sub AddFolderClicked(sender As Object, e As EventArgs)
+        ' The File menu reaches this during a scan too, when the folder list is locked.
+        If _isScanning Then Return
         Using dialog As New FolderBrowserDialog() With {.Description = "Add another folder to the scan", .ShowNewFolderButton = False}
             If dialog.ShowDialog(Me) = DialogResult.OK Then
                 AddFolderIfValid(dialog.SelectedPath)
@@ -682,7 +684,8 @@ Partial Public NotInheritable Class UnifiedFinderForm
     End Sub
 
     Private Sub FormDragDrop(sender As Object, e As DragEventArgs)
-        If e.Data Is Nothing Then Return
+        ' The folder list is locked while a scan runs, as its buttons are.
+        If e.Data Is Nothing OrElse _isScanning Then Return
         Dim paths = TryCast(e.Data.GetData(DataFormats.FileDrop), String())
         If paths Is Nothing Then Return
         For Each droppedPath In paths
@@ -1056,26 +1059,30 @@ Partial Public NotInheritable Class UnifiedFinderForm
             If dialog.ShowDialog(Me) <> DialogResult.OK Then Return
             ' The true flag writes a UTF-8 byte order mark, so spreadsheet programs detect the
             ' encoding of non-ASCII file names.
-            Using writer As New StreamWriter(dialog.FileName, False, New System.Text.UTF8Encoding(True))
-                ' The header order must match the field order written below.
-                writer.WriteLine("Action,Keep,Type,Group,File,SizeBytes,Modified,Details,Path")
-                For Each row As DataGridViewRow In _grid.Rows
-                    Dim item = TryCast(row.Tag, DuplicateRow)
-                    If item Is Nothing Then Continue For
-                    ' Values come from the row objects, which the check-box handlers keep in step
-                    ' with the grid.
-                    writer.WriteLine(String.Join(",",
-                                                 CsvEscape(If(item.Remove, "Remove", "")),
-                                                 CsvEscape(If(item.Keep, "Keep", "")),
-                                                 CsvEscape(item.Kind),
-                                                 CsvEscape(item.GroupKey),
-                                                 CsvEscape(item.FileName),
-                                                 item.SizeBytes.ToString(),
-                                                 CsvEscape(item.Modified.ToString("s")),
-                                                 CsvEscape(item.Details),
-                                                 CsvEscape(item.FilePath)))
-                Next
-            End Using
+            Try
+                Using writer As New StreamWriter(dialog.FileName, False, New System.Text.UTF8Encoding(True))
+                    ' The header order must match the field order written below.
+                    writer.WriteLine("Action,Keep,Type,Group,File,SizeBytes,Modified,Details,Path")
+                    For Each row As DataGridViewRow In _grid.Rows
+                        Dim item = TryCast(row.Tag, DuplicateRow)
+                        If item Is Nothing Then Continue For
+                        ' Values come from the row objects, which the check-box handlers keep in step
+                        ' with the grid.
+                        writer.WriteLine(String.Join(",",
+                                                     CsvEscape(If(item.Remove, "Remove", "")),
+                                                     CsvEscape(If(item.Keep, "Keep", "")),
+                                                     CsvEscape(item.Kind),
+                                                     CsvEscape(item.GroupKey),
+                                                     CsvEscape(item.FileName),
+                                                     item.SizeBytes.ToString(),
+                                                     CsvEscape(item.Modified.ToString("s")),
+                                                     CsvEscape(item.Details),
+                                                     CsvEscape(item.FilePath)))
+                    Next
+                End Using
+            Catch ex As Exception
+                MessageBox.Show(Me, "The report could not be written:" & Environment.NewLine & ex.Message, "Export failed", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            End Try
         End Using
     End Sub
 
@@ -1426,7 +1433,7 @@ Partial Public NotInheritable Class UnifiedFinderForm
                 If String.Equals(currentType, "Documents", StringComparison.Ordinal) Then
                     Dim documentScanner As New DocumentScanner()
                     Dim documentProgress As New Progress(Of ScanProgressInfo)(AddressOf ShowProgress)
-                    Dim result = Await Task.Run(Function() documentScanner.ScanBatch(selectedFolders, _chkSubfolders.Checked, _documentStartIndex, batchSize, documentProgress, _cancelSource.Token))
+                    Dim result = Await Task.Run(Function() documentScanner.ScanBatch(selectedFolders, _chkSubfolders.Checked, _documentStartIndex, batchSize, documentProgress, _cancelSource.Token, _pauseController))
                     ' The next batch of documents starts at the end of this one.
                     _documentStartIndex = result.EndIndexExclusive
                     scannedThisRun += result.FilesLoaded
@@ -1437,7 +1444,7 @@ Partial Public NotInheritable Class UnifiedFinderForm
                     Dim videoProgress As New Progress(Of ScanProgressInfo)(AddressOf ShowProgress)
                     ' The examined set is read by the scanner. New paths are added only here,
                     ' after the await, back on the UI thread.
-                    Dim result = Await Task.Run(Function() videoScanner.ScanBatch(selectedFolders, _chkSubfolders.Checked, _videoExamined, batchSize, videoProgress, _cancelSource.Token))
+                    Dim result = Await Task.Run(Function() videoScanner.ScanBatch(selectedFolders, _chkSubfolders.Checked, _videoExamined, batchSize, videoProgress, _cancelSource.Token, _pauseController))
                     For Each examinedPath In result.ExaminedFilePaths
                         _videoExamined.Add(examinedPath)
                     Next

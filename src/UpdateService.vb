@@ -31,6 +31,9 @@ Friend NotInheritable Class UpdateService
 
     Public Shared Async Function DownloadInstallerAsync(installerUrl As String) As Task(Of String)
         If String.IsNullOrWhiteSpace(installerUrl) Then Return String.Empty
+        ' An installer is only taken over HTTPS, or from this machine itself.
+        Dim installerUri As Uri = Nothing
+        If Not Uri.TryCreate(installerUrl, UriKind.Absolute, installerUri) OrElse (installerUri.Scheme <> Uri.UriSchemeHttps AndAlso Not installerUri.IsLoopback) Then Return String.Empty
 
         Dim fileName = $"ImageTwinSetup_{Guid.NewGuid():N}.exe"
         Dim installerPath = IO.Path.Combine(IO.Path.GetTempPath(), fileName)

@@ -242,6 +242,7 @@ Public NotInheritable Class VideoFinderForm
         Dim selectedItems = GetCheckedItems()
         If selectedItems.Count = 0 Then Return
         If Not ValidateKeepOnePerGroup(selectedItems) Then MessageBox.Show(Me, "At least one video must remain in every duplicate group.", "Selection blocked", MessageBoxButtons.OK, MessageBoxIcon.Warning) : Return
+        Dim failed As New List(Of String)
         Using dialog As New FolderBrowserDialog With {.Description = "Move checked duplicate videos to this folder", .ShowNewFolderButton = True}
             If dialog.ShowDialog(Me) <> DialogResult.OK Then Return
             For Each item In selectedItems
@@ -250,10 +251,12 @@ Public NotInheritable Class VideoFinderForm
                     ' is overwritten.
                     If File.Exists(item.FilePath) Then File.Move(item.FilePath, GetUniqueDestination(dialog.SelectedPath, Path.GetFileName(item.FilePath)))
                 Catch
+                    failed.Add(item.FilePath)
                 End Try
             Next
         End Using
         RemoveMissingRows()
+        If failed.Count > 0 Then MessageBox.Show(Me, $"Some videos could not be moved:{Environment.NewLine}{String.Join(Environment.NewLine, failed.Take(8))}", "Completed with errors", MessageBoxButtons.OK, MessageBoxIcon.Warning)
     End Sub
 
     ''' <summary>

@@ -21,7 +21,8 @@ Public NotInheritable Class VideoScanner
         alreadyExaminedPaths As ISet(Of String),
         batchSize As Integer,
         progress As IProgress(Of ScanProgressInfo),
-        cancellationToken As Threading.CancellationToken) As VideoBatchScanResult
+        cancellationToken As Threading.CancellationToken,
+        Optional pauseController As PauseController = Nothing) As VideoBatchScanResult
 
         Dim unexaminedFiles As List(Of String) = EnumerateBatch(roots, includeSubfolders, alreadyExaminedPaths, batchSize, progress, cancellationToken)
         Dim result As New VideoBatchScanResult With {
@@ -59,6 +60,7 @@ Public NotInheritable Class VideoScanner
             ' A file that fails to open or hash is skipped silently but still counts toward
             ' progress. Cancellation is rethrown.
             cancellationToken.ThrowIfCancellationRequested()
+            If pauseController IsNot Nothing Then pauseController.Wait(cancellationToken)
 
             Try
                 Dim info As New FileInfo(filePath)

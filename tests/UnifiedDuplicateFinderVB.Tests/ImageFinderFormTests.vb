@@ -235,7 +235,7 @@ Public Class ImageFinderFormTests
 
         Assert.Equal({"a.bmp"}, Directory.GetFiles(Root).Select(AddressOf Path.GetFileName).ToArray())
         Assert.True(File.Exists(Path.Combine(target, "b.bmp")))
-        Assert.Equal({"a.bmp"}, GridRows(form).Select(Function(r) DirectCast(r.Tag, ImageRecord).FileName).ToArray())
+        Assert.Empty(GridRows(form))
     End Sub
 
     <Fact>

@@ -5,6 +5,7 @@ Public Class PersistenceTests
 
     <Fact>
     Public Sub SettingsAreRestoredByTheNextStart()
+        SettingsService.SaveSettings(New AppSettings With {.ImageFolders = Nothing, .SelectedTypes = Nothing})
         Dim first As New UnifiedFinderForm(Root)
         first.Show()
         GetField(Of CheckBox)(first, "_chkSubfolders").Checked = False

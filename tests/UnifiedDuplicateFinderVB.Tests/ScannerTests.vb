@@ -98,6 +98,24 @@ Public Class ScannerTests
         Assert.Empty(exact.DuplicateGroups)
     End Sub
 
+    ''' <summary>
+    ''' Both files were images when they were cached, and were then overwritten with text of the
+    ''' same size and time, so neither can be fingerprinted.
+    ''' </summary>
+    <Fact>
+    Public Sub SimilarScanLeavesImagesThatFailToFingerprintUngrouped()
+        Dim cache As New ImageCacheService()
+        For Each name In {"gone-a.png", "gone-b.png"}
+            Dim info As New FileInfo(WriteFile(name, "no longer an image"))
+            cache.Put(New CachedImageInfo With {.FilePath = info.FullName, .FileSize = info.Length, .LastWriteUtcTicks = info.LastWriteTimeUtc.Ticks, .Width = 40, .Height = 30})
+        Next
+
+        Dim result = ImageScanner.ScanBatch({Root}, True, True, 95, Nothing, 100, New Progress(Of ScanProgress)(), CancellationToken.None, Nothing, Nothing, cache)
+
+        Assert.Equal(2, result.ImageFilesScanned)
+        Assert.Empty(result.DuplicateGroups)
+    End Sub
+
     <Fact>
     Public Sub ImageBatchesRespectTheSizeAndContinueWithUnexaminedFiles()
         For index = 1 To 5

@@ -61,4 +61,9 @@ Public Class UpdateServiceTests
             StopUpdateServer(running.Server)
         End Try
     End Sub
+
+    <Fact>
+    Public Sub AnInstallerOfferedOverPlainHttpFromAnotherMachineIsNotDownloaded()
+        Assert.Equal(String.Empty, UpdateService.DownloadInstallerAsync("http://updates.example.invalid/ImageTwinSetup.exe").GetAwaiter().GetResult())
+    End Sub
 End Class
