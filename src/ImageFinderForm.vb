@@ -746,10 +746,11 @@ Public NotInheritable Class ImageFinderForm
             Select(Function(group) group.Where(Function(x) File.Exists(x.FilePath)).ToList()).
             Where(Function(group) group.Count > 1).
             ToList()
+        Dim groupedRecords As New HashSet(Of ImageRecord)(_currentGroups.SelectMany(Function(group) group))
 
         For i As Integer = _grid.Rows.Count - 1 To 0 Step -1
             Dim record As ImageRecord = TryCast(_grid.Rows(i).Tag, ImageRecord)
-            If record Is Nothing OrElse Not _currentGroups.Any(Function(group) group.Contains(record)) Then
+            If record Is Nothing OrElse Not groupedRecords.Contains(record) Then
                 DisposeThumbnailCell(_grid.Rows(i))
                 _grid.Rows.RemoveAt(i)
             End If
