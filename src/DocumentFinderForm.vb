@@ -38,7 +38,7 @@ Partial Public NotInheritable Class DocumentFinderForm
         AddHandler _btnOpenLocation.Click, AddressOf OpenLocationClicked
         AddHandler _btnDeletePermanent.Click, AddressOf DeletePermanentClicked
         AddHandler _grid.CellDoubleClick, AddressOf GridCellDoubleClick
-        AddHandler FormClosing, AddressOf MainFormClosing
+        AddHandler FormClosing, AddressOf DocumentFinderFormClosing
     End Sub
 
     Private Sub BuildUi()
@@ -345,17 +345,17 @@ Partial Public NotInheritable Class DocumentFinderForm
     End Function
 
     Private Sub RecycleClicked(sender As Object, e As EventArgs)
-        Dim isChecked = GetCheckedItems()
-        If isChecked.Count = 0 Then Return
-        If Not ValidateKeepOnePerGroup(isChecked) Then
+        Dim items = GetCheckedItems()
+        If items.Count = 0 Then Return
+        If Not ValidateKeepOnePerGroup(items) Then
             MessageBox.Show(Me, "At least one file must remain in every duplicate group.", "Selection blocked", MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Return
         End If
 
-        If MessageBox.Show(Me, $"Send {isChecked.Count:N0} checked file(s) to the Windows Recycle Bin?", "Confirm", MessageBoxButtons.YesNo, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button2) <> DialogResult.Yes Then Return
+        If MessageBox.Show(Me, $"Send {items.Count:N0} checked file(s) to the Windows Recycle Bin?", "Confirm", MessageBoxButtons.YesNo, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button2) <> DialogResult.Yes Then Return
 
         Dim failed As New List(Of String)()
-        For Each item In isChecked
+        For Each item In items
             Try
                 ' With ThrowException, a user cancel in the shell dialog raises an exception. That
                 ' file is then listed as failed, and the loop continues with the next file.
@@ -569,7 +569,7 @@ Partial Public NotInheritable Class DocumentFinderForm
         Return $"{value:N2} {units(unit)}"
     End Function
 
-    Private Sub MainFormClosing(sender As Object, e As FormClosingEventArgs)
+    Private Sub DocumentFinderFormClosing(sender As Object, e As FormClosingEventArgs)
         ' Closing the form asks a running scan to stop.
         If _cancelSource IsNot Nothing Then _cancelSource.Cancel()
     End Sub

@@ -414,7 +414,7 @@ Public NotInheritable Class ImageFinderForm
         AddHandler _folders.DragDrop, AddressOf FolderDragDrop
         AddHandler _btnChooseFolderLarge.DragEnter, AddressOf FolderDragEnter
         AddHandler _btnChooseFolderLarge.DragDrop, AddressOf FolderDragDrop
-        AddHandler FormClosing, AddressOf MainFormClosing
+        AddHandler FormClosing, AddressOf ImageFinderFormClosing
     End Sub
 
     Private Sub CancelClicked(sender As Object, e As EventArgs)
@@ -706,9 +706,9 @@ Public NotInheritable Class ImageFinderForm
 
         For Each group In _currentGroups
             Dim existingCount As Integer = Enumerable.Count(group, Function(x) File.Exists(x.FilePath))
-            Dim remainingCount As Integer = Enumerable.Count(group, Function(x) selectedPaths.Contains(x.FilePath) AndAlso File.Exists(x.FilePath))
+            Dim selectedCount As Integer = Enumerable.Count(group, Function(x) selectedPaths.Contains(x.FilePath) AndAlso File.Exists(x.FilePath))
 
-            If existingCount > 0 AndAlso existingCount = remainingCount Then
+            If existingCount > 0 AndAlso existingCount = selectedCount Then
                 Return False
             End If
         Next
@@ -1425,7 +1425,7 @@ Public NotInheritable Class ImageFinderForm
     ''' The running scan is cancelled and any pause is released before the settings and image cache
     ''' are saved and the preview and thumbnails are disposed.
     ''' </summary>
-    Private Sub MainFormClosing(sender As Object, e As FormClosingEventArgs)
+    Private Sub ImageFinderFormClosing(sender As Object, e As FormClosingEventArgs)
         If _cancelSource IsNot Nothing Then
             _cancelSource.Cancel()
         End If
@@ -1479,7 +1479,7 @@ Public NotInheritable Class ImageFinderForm
         Dim folders As List(Of String) = _folders.Items.Cast(Of Object)().Select(Function(item) Convert.ToString(item)).Where(Function(value) Not String.IsNullOrWhiteSpace(value)).ToList()
         ' The scanner gets a copy rather than the live set, so the UI thread can keep changing
         ' _examinedImageFilePaths without affecting a running batch.
-        Dim excludedSnapshot As New HashSet(Of String)(_examinedImageFilePaths, StringComparer.OrdinalIgnoreCase)
+        Dim examinedSnapshot As New HashSet(Of String)(_examinedImageFilePaths, StringComparer.OrdinalIgnoreCase)
         Dim subfolders As Boolean = _chkSubfolders.Checked
         Dim similar As Boolean = _rbSimilar.Checked
         Dim similarityThreshold As Integer = Decimal.ToInt32(_numSimilarity.Value)
@@ -1491,7 +1491,7 @@ Public NotInheritable Class ImageFinderForm
 
         Try
             ' ScanBatch receives the live _excludedFolders list, not a copy.
-            Dim result As ScanResult = Await Task.Run(Function() ImageScanner.ScanBatch(folders, subfolders, similar, similarityThreshold, excludedSnapshot, batchSize, progress, _cancelSource.Token, _excludedFolders, _pauseController, _cache))
+            Dim result As ScanResult = Await Task.Run(Function() ImageScanner.ScanBatch(folders, subfolders, similar, similarityThreshold, examinedSnapshot, batchSize, progress, _cancelSource.Token, _excludedFolders, _pauseController, _cache))
             ' Processed paths are merged only when the batch completes. A cancelled or failed
             ' batch adds nothing, so its files are offered again in the next batch.
             For Each processedPath In result.ExaminedFilePaths

@@ -87,11 +87,11 @@ Partial Public NotInheritable Class UnifiedFinderForm
         Dim fileMenu As New ToolStripMenuItem("File")
         Dim addFolder As New ToolStripMenuItem("Add folder...")
         Dim exportItem As New ToolStripMenuItem("Export duplicate report...")
-        Dim [exit] As New ToolStripMenuItem("Exit")
+        Dim exitItem As New ToolStripMenuItem("Exit")
         fileMenu.DropDownItems.Add(addFolder)
         fileMenu.DropDownItems.Add(exportItem)
         fileMenu.DropDownItems.Add(New ToolStripSeparator())
-        fileMenu.DropDownItems.Add([exit])
+        fileMenu.DropDownItems.Add(exitItem)
 
         Dim tools As New ToolStripMenuItem("Tools")
         Dim exclusions As New ToolStripMenuItem("Excluded folders...")
@@ -123,7 +123,7 @@ Partial Public NotInheritable Class UnifiedFinderForm
 
         AddHandler addFolder.Click, AddressOf AddFolderClicked
         AddHandler exportItem.Click, AddressOf ExportClicked
-        AddHandler [exit].Click, Sub() Close()
+        AddHandler exitItem.Click, Sub() Close()
         AddHandler exclusions.Click, AddressOf ShowExclusions
         AddHandler history.Click, AddressOf ShowHistory
         AddHandler resetItem.Click, Sub() ResetScanState()
@@ -813,8 +813,8 @@ Partial Public NotInheritable Class UnifiedFinderForm
     Private Sub AddGridRow(item As DuplicateRow)
         ' Cells hold copies of the values. The row object in Tag is what export, removal and stats
         ' read.
-        Dim r = _grid.Rows.Add(item.Remove, item.Keep, item.Kind, item.GroupKey, item.FileName, FormatBytes(item.SizeBytes), item.Modified.ToString("yyyy-MM-dd HH:mm"), item.Details, Path.GetDirectoryName(item.FilePath))
-        _grid.Rows(r).Tag = item
+        Dim rowIndex = _grid.Rows.Add(item.Remove, item.Keep, item.Kind, item.GroupKey, item.FileName, FormatBytes(item.SizeBytes), item.Modified.ToString("yyyy-MM-dd HH:mm"), item.Details, Path.GetDirectoryName(item.FilePath))
+        _grid.Rows(rowIndex).Tag = item
     End Sub
 
     Private Sub ColorGroupRows()
@@ -1262,10 +1262,10 @@ Partial Public NotInheritable Class UnifiedFinderForm
         ' Copies means every file except one per group, whatever the check boxes say. For example,
         ' 8 rows in 3 groups give 5 copies. Recoverable space below counts only rows whose Remove
         ' box is checked.
-        Dim removeCount = Math.Max(0, rows.Count - groups)
+        Dim copyCount = Math.Max(0, rows.Count - groups)
         Dim reclaim = rows.Where(Function(i) i.Remove).Sum(Function(i) i.SizeBytes)
         _lblGroups.Text = groups.ToString("N0")
-        _lblCopies.Text = removeCount.ToString("N0")
+        _lblCopies.Text = copyCount.ToString("N0")
         _lblSpace.Text = FormatBytes(reclaim)
         UpdateActionState()
     End Sub
@@ -1473,14 +1473,14 @@ Partial Public NotInheritable Class UnifiedFinderForm
             ' of scanned files covers all selected types, whatever the field name says.
             Dim visibleRows = (From r As DataGridViewRow In _grid.Rows Let item = TryCast(r.Tag, DuplicateRow) Where item IsNot Nothing Select item).ToList()
             Dim groups = (From item In visibleRows Select item.GroupKey).Distinct(StringComparer.Ordinal).Count()
-            Dim reclaimed = (From item In visibleRows Where item.Remove).Sum(Function(item) item.SizeBytes)
+            Dim recoverable = (From item In visibleRows Where item.Remove).Sum(Function(item) item.SizeBytes)
             ScanHistoryService.Add(New ScanHistoryEntry() With {
                 .ScanDate = DateTime.Now,
                 .Mode = String.Join(" + ", selectedTypes),
                 .ImagesScanned = scannedThisRun,
                 .DuplicateGroups = groups,
                 .DuplicateFiles = Math.Max(0, visibleRows.Count - groups),
-                .RecoverableBytes = reclaimed
+                .RecoverableBytes = recoverable
             })
             ' Settings and the image cache are written after each successful batch, not only on
             ' close.
@@ -1512,8 +1512,8 @@ Partial Public NotInheritable Class UnifiedFinderForm
     Private Sub ShowImageProgress(info As ScanProgress)
         _status.Text = info.Message
         ' A total of 0 is treated as 1 to avoid dividing by zero. 250 of 1000 shows 25.
-        Dim t = Math.Max(1, info.Total)
-        _progress.Value = Math.Max(0, Math.Min(100, CInt((CDbl(info.Current) / CDbl(t)) * 100.0R)))
+        Dim total = Math.Max(1, info.Total)
+        _progress.Value = Math.Max(0, Math.Min(100, CInt((CDbl(info.Current) / CDbl(total)) * 100.0R)))
     End Sub
 
 

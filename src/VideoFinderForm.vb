@@ -194,9 +194,9 @@ Public NotInheritable Class VideoFinderForm
     Private Function ValidateKeepOnePerGroup(selected As List(Of VideoRecord)) As Boolean
         Dim selectedPaths As New HashSet(Of String)(selected.Select(Function(item) item.FilePath), StringComparer.OrdinalIgnoreCase)
         For Each group In _currentGroups
-            Dim existing = Enumerable.Count(group, Function(item) File.Exists(item.FilePath))
-            Dim remaining = Enumerable.Count(group, Function(item) selectedPaths.Contains(item.FilePath) AndAlso File.Exists(item.FilePath))
-            If existing > 0 AndAlso existing = remaining Then Return False
+            Dim existingCount = Enumerable.Count(group, Function(item) File.Exists(item.FilePath))
+            Dim selectedCount = Enumerable.Count(group, Function(item) selectedPaths.Contains(item.FilePath) AndAlso File.Exists(item.FilePath))
+            If existingCount > 0 AndAlso existingCount = selectedCount Then Return False
         Next
         Return True
     End Function
