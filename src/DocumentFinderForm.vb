@@ -83,7 +83,7 @@ Partial Public NotInheritable Class DocumentFinderForm
             _batchSize.Items.AddRange(New Object() {5000, 10000, 15000, 20000, 25000, 30000, 40000, 50000})
             ' The items are Integers, and the selection is read back through its string form
             ' before each scan.
-            _batchSize.SelectedItem = 5000
+            _batchSize.SelectedItem = DocumentScanner.DefaultBatchSize
 
             .Controls.Add(_btnAddFolder)
             .Controls.Add(_btnRemoveFolder)
@@ -602,10 +602,10 @@ Partial Public NotInheritable Class DocumentFinderForm
         _currentGroups.Clear()
         _progress.Value = 0
         ' Integer.TryParse sets batchCount to 0 when parsing fails, so the check below is what
-        ' restores the 5000 default.
-        Dim batchCount = 5000
+        ' restores the default.
+        Dim batchCount = DocumentScanner.DefaultBatchSize
         Integer.TryParse(Convert.ToString(_batchSize.SelectedItem), batchCount)
-        If batchCount <= 0 Then batchCount = 5000
+        If batchCount <= 0 Then batchCount = DocumentScanner.DefaultBatchSize
         Dim firstFileNumber = _nextStartIndex + 1
         ' This is the planned upper bound only. The range actually loaded comes from the result
         ' and can be shorter near the end of the collection.

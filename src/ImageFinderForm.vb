@@ -163,7 +163,7 @@ Public NotInheritable Class ImageFinderForm
         _batchSize.Items.AddRange(New Object() {5000, 10000, 15000, 20000, 25000, 30000, 40000, 50000})
         ' This selection works because the items are boxed Integers. LoadSettingsIntoUi then
         ' replaces it with the saved value.
-        _batchSize.SelectedItem = 5000
+        _batchSize.SelectedItem = ImageScanner.DefaultBatchSize
         _btnScan.Text = "Start / Next Batch"
         _btnScan.Width = 145
         _btnScan.Height = 36
@@ -1318,11 +1318,11 @@ Public NotInheritable Class ImageFinderForm
         _settings.IncludeSubfolders = _chkSubfolders.Checked
         _settings.SimilarMode = _rbSimilar.Checked
         _settings.SimilarityPercent = Decimal.ToInt32(_numSimilarity.Value)
-        Dim batchValue As Integer = 5000
-        ' TryParse sets the value to 0 when it fails, so the check below restores 5000.
+        Dim batchValue As Integer = ImageScanner.DefaultBatchSize
+        ' TryParse sets the value to 0 when it fails, so the check below restores the default.
         Integer.TryParse(Convert.ToString(_batchSize.SelectedItem), batchValue)
         If batchValue <= 0 Then
-            batchValue = 5000
+            batchValue = ImageScanner.DefaultBatchSize
         End If
         _settings.BatchSize = batchValue
         _settings.KeepRule = Convert.ToString(_keepRule.SelectedItem)
@@ -1469,11 +1469,11 @@ Public NotInheritable Class ImageFinderForm
         SaveUiSettings()
         _cancelSource = New CancellationTokenSource()
 
-        Dim batchSize As Integer = 5000
-        ' TryParse sets the value to 0 when parsing fails, and the check below then restores 5000.
+        Dim batchSize As Integer = ImageScanner.DefaultBatchSize
+        ' TryParse sets the value to 0 when parsing fails, and the check below then restores the default.
         Integer.TryParse(Convert.ToString(_batchSize.SelectedItem), batchSize)
         If batchSize <= 0 Then
-            batchSize = 5000
+            batchSize = ImageScanner.DefaultBatchSize
         End If
 
         Dim folders As List(Of String) = _folders.Items.Cast(Of Object)().Select(Function(item) Convert.ToString(item)).Where(Function(value) Not String.IsNullOrWhiteSpace(value)).ToList()
