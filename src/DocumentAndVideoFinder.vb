@@ -181,7 +181,7 @@ Public NotInheritable Class DocumentScanner
         ' FileShare.ReadWrite Or FileShare.Delete lets files held open by other programs still
         ' be read. Cancellation is checked before each 1 MB chunk.
         Using stream As New FileStream(filePath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite Or FileShare.Delete, 1024 * 1024, FileOptions.SequentialScan)
-            Using sha As SHA256 = System.Security.Cryptography.SHA256.Create()
+            Using sha As SHA256 = SHA256.Create()
                 Dim buffer(1024 * 1024 - 1) As Byte
                 Dim read As Integer
                 Do

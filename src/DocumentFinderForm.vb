@@ -48,16 +48,16 @@ Partial Public NotInheritable Class DocumentFinderForm
             .RowCount = 5,
             .Padding = New Padding(10)
         }
-        layout.RowStyles.Add(New RowStyle(SizeType.Absolute, 175S))
-        layout.RowStyles.Add(New RowStyle(SizeType.Absolute, 52S))
-        layout.RowStyles.Add(New RowStyle(SizeType.Percent, 100S))
-        layout.RowStyles.Add(New RowStyle(SizeType.Absolute, 38S))
-        layout.RowStyles.Add(New RowStyle(SizeType.Absolute, 30S))
+        layout.RowStyles.Add(New RowStyle(SizeType.Absolute, 175))
+        layout.RowStyles.Add(New RowStyle(SizeType.Absolute, 52))
+        layout.RowStyles.Add(New RowStyle(SizeType.Percent, 100))
+        layout.RowStyles.Add(New RowStyle(SizeType.Absolute, 38))
+        layout.RowStyles.Add(New RowStyle(SizeType.Absolute, 30))
         Controls.Add(layout)
 
         Dim topPanel As New TableLayoutPanel() With {.Dock = DockStyle.Fill, .ColumnCount = 2, .RowCount = 1}
-        topPanel.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 100S))
-        topPanel.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, 220S))
+        topPanel.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 100))
+        topPanel.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, 220))
 
         _folders.Dock = DockStyle.Fill
         _folders.SelectionMode = SelectionMode.MultiExtended
@@ -143,8 +143,8 @@ Partial Public NotInheritable Class DocumentFinderForm
         layout.Controls.Add(_grid, 0, 2)
 
         Dim statusPanel As New TableLayoutPanel() With {.Dock = DockStyle.Fill, .ColumnCount = 2, .RowCount = 1}
-        statusPanel.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 100S))
-        statusPanel.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, 280S))
+        statusPanel.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 100))
+        statusPanel.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, 280))
         _status.Dock = DockStyle.Fill
         _status.TextAlign = ContentAlignment.MiddleLeft
         _status.Text = "Scan 5,000 files, review/recycle duplicates, then click Scan next batch."
@@ -156,8 +156,8 @@ Partial Public NotInheritable Class DocumentFinderForm
         layout.Controls.Add(statusPanel, 0, 3)
 
         Dim bottomPanel As New TableLayoutPanel() With {.Dock = DockStyle.Fill, .ColumnCount = 2, .RowCount = 1}
-        bottomPanel.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 55S))
-        bottomPanel.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 45S))
+        bottomPanel.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 55))
+        bottomPanel.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 45))
         _summary.Dock = DockStyle.Fill
         _summary.TextAlign = ContentAlignment.MiddleLeft
         _summary.Text = "No scan results."
@@ -230,7 +230,7 @@ Partial Public NotInheritable Class DocumentFinderForm
         }
         ' The column Names are the keys used by row.Cells("Checked"). This column order must match
         ' the value order in Rows.Add.
-        _grid.Columns.AddRange(New System.Windows.Forms.DataGridViewColumn() {checkedColumn, groupColumn, nameColumn, extensionColumn, sizeColumn, modifiedColumn, folderColumn, pathColumn})
+        _grid.Columns.AddRange(New DataGridViewColumn() {checkedColumn, groupColumn, nameColumn, extensionColumn, sizeColumn, modifiedColumn, folderColumn, pathColumn})
     End Sub
 
     Private Sub AddFolderClicked(sender As Object, e As EventArgs)

@@ -441,7 +441,7 @@ Friend NotInheritable Class ImageScanner
     Private Shared Function AspectBucket(ByVal width As Integer, ByVal height As Integer) As String
         ' Zero or negative dimensions all share the "0" bucket.
         If width <= 0 OrElse height <= 0 Then Return "0"
-        Dim ratio As Double = CDbl(width) / height
+        Dim ratio As Double = width / height
         If ratio > 1.0R Then ratio = 1.0R / ratio
         Return Math.Round(ratio, 2, MidpointRounding.AwayFromZero).ToString("0.00", CultureInfo.InvariantCulture)
     End Function
@@ -473,7 +473,7 @@ Friend NotInheritable Class ImageScanner
             ' Adding the separator to the prefix stops "C:\Photos" from also excluding
             ' "C:\Photos2".
             If String.Equals(fullCandidate, fullExcluded, StringComparison.OrdinalIgnoreCase) OrElse
-               fullCandidate.StartsWith(fullExcluded & CStr(Path.DirectorySeparatorChar), StringComparison.OrdinalIgnoreCase) Then
+               fullCandidate.StartsWith(fullExcluded & Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase) Then
                 Return True
             End If
         Next

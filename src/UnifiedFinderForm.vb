@@ -1513,7 +1513,7 @@ Partial Public NotInheritable Class UnifiedFinderForm
         _status.Text = info.Message
         ' A total of 0 is treated as 1 to avoid dividing by zero. 250 of 1000 shows 25.
         Dim total = Math.Max(1, info.Total)
-        _progress.Value = Math.Max(0, Math.Min(100, CInt((CDbl(info.Current) / CDbl(total)) * 100.0R)))
+        _progress.Value = Math.Max(0, Math.Min(100, CInt(info.Current / total * 100.0R)))
     End Sub
 
 
