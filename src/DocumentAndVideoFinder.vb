@@ -80,13 +80,12 @@ Public NotInheritable Class DocumentScanner
             If pauseController IsNot Nothing Then pauseController.Wait(cancellationToken)
             Try
                 Dim fileInfo As New FileInfo(filePath)
-                Dim hash = ComputeSha256(filePath, cancellationToken)
                 records.Add(New DocumentRecord With {
                     .FilePath = filePath,
                     .FileName = fileInfo.Name,
                     .Extension = fileInfo.Extension,
                     .SizeBytes = fileInfo.Length,
-                    .Sha256 = hash,
+                    .Sha256 = ComputeSha256(filePath, cancellationToken),
                     .LastModified = fileInfo.LastWriteTime
                 })
             Catch ex As OperationCanceledException

@@ -1423,8 +1423,7 @@ Partial Public NotInheritable Class UnifiedFinderForm
             For typeIndex = 0 To selectedTypes.Count - 1
                 ' Cancellation is checked between types. Stopping inside a type depends on the
                 ' scanner watching the token.
-                Dim token = _cancelSource.Token
-                token.ThrowIfCancellationRequested()
+                _cancelSource.Token.ThrowIfCancellationRequested()
                 Dim currentType = selectedTypes(typeIndex)
                 _status.Text = $"Scanning {currentType.ToLowerInvariant()}..."
                 _batchStatus.Text = $"Type {typeIndex + 1}/{selectedTypes.Count}"

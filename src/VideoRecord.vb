@@ -15,11 +15,7 @@ Public NotInheritable Class VideoRecord
         Get
             ' GetDirectoryName returns Nothing for a drive root or an empty path, so Folder is
             ' then an empty string.
-            Dim folderResult As String = IO.Path.GetDirectoryName(FilePath)
-            If folderResult Is Nothing Then
-                Return String.Empty
-            End If
-            Return folderResult
+            Return If(IO.Path.GetDirectoryName(FilePath), String.Empty)
         End Get
     End Property
 
