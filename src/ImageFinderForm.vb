@@ -1470,7 +1470,8 @@ Public NotInheritable Class ImageFinderForm
         _cancelSource = New CancellationTokenSource()
 
         Dim batchSize As Integer = ImageScanner.DefaultBatchSize
-        ' TryParse sets the value to 0 when parsing fails, and the check below then restores the default.
+        ' TryParse sets the value to 0 when parsing fails, and the check below then restores the
+        ' default.
         Integer.TryParse(Convert.ToString(_batchSize.SelectedItem), batchSize)
         If batchSize <= 0 Then
             batchSize = ImageScanner.DefaultBatchSize
